@@ -1,6 +1,6 @@
-using isiGcoConnector2022;
+using velvovoGcoConnector2022;
 using quataLia;
-using isiKernel2022;
+using velvovoKernel2022;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
@@ -162,10 +162,11 @@ namespace isiTellelioImp
                 dataProvider.DocumentosEquivalencias = strArray;
                 dataProvider = (IDataProvider)null;
                 str1 = ifl.Read("perclog", "Api Next");
-                // Ensures the log folder path ends in a backslash before appending the file name,
-                // so "C:\Logs" and "C:\Logs\" both give "C:\Logs\isiBatchImporter.TXT". An empty
-                // perclog gives "\isiBatchImporter.TXT", a path at the root of the current drive.
-                str2 = Conversions.ToString(Operators.ConcatenateObject(Interaction.IIf((string.Compare(Strings.Right(str1, 1), "\\", false) == 0), (object)str1, (object)(str1 + "\\")), (object)"isiBatchImporter.TXT"));
+                // Ensures the log folder path ends in the platform's directory separator before
+                // appending the file name, so "C:\Logs" and "C:\Logs\" both give
+                // "C:\Logs\isiBatchImporter.TXT" ("/logs" gives "/logs/isiBatchImporter.TXT"). An
+                // empty perclog gives a path at the root.
+                str2 = Conversions.ToString(Operators.ConcatenateObject(Interaction.IIf((string.Compare(Strings.Right(str1, 1), Path.DirectorySeparatorChar.ToString(), false) == 0), (object)str1, (object)(str1 + Path.DirectorySeparatorChar.ToString())), (object)"isiBatchImporter.TXT"));
                 Module1.Log(str2, "Inicio");
                 result = dtpEncMt.ConnectionsOpen();
             }
@@ -196,7 +197,7 @@ namespace isiTellelioImp
                         result = dtpEncMt.DocumentoEmProcessamento(((object)row["Id"]).ToString());
                         if (result.Tipo == Result.EnumResultType.resultOK)
                         {
-                            IsiDocComercial isiDocComercial = dtpEncMt.DocumentoParaImportar(((object)row["Id"]).ToString());
+                            VelvovoDocComercial isiDocComercial = dtpEncMt.DocumentoParaImportar(((object)row["Id"]).ToString());
                             // Each stage runs only while Res is still OK, so the first failing
                             // stage stops the later ones. Its message is the one logged below.
                             if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
@@ -213,7 +214,7 @@ namespace isiTellelioImp
                                 Module1.Log(str2, "Importação gerou documento: " + isiDocComercial.Header.TipoDocumento + "/" + Conversions.ToString(isiDocComercial.Header.Serie) + "/" + Conversions.ToString(isiDocComercial.Header.NossoNoDocumento));
                                 if (isiDocComercial.DocsCriados.Count > 0)
                                 {
-                                    foreach (IsiDocComKey isiDocComKey in isiDocComercial.DocsCriados)
+                                    foreach (VelvovoDocComKey isiDocComKey in isiDocComercial.DocsCriados)
                                         Module1.Log(str2, "Importação gerou sub-documento: " + isiDocComKey.TipoDocumento + "/" + Conversions.ToString(isiDocComKey.Serie) + "/" + Conversions.ToString(isiDocComKey.Numero));
                                 }
                             }
