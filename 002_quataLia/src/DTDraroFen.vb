@@ -1461,7 +1461,7 @@ Public Class DTDraroFen
                 dh.Finaliza = eqKey.Destino.Finaliza
                 ' This replaces the "S" set above with the direction from the matched origin
                 ' entry.
-                dh.TipoMovimento = eqKey.Origem.Tipo
+                dh.TipoMovimento = eqKey.Origem.DirecaoMovimento
                 dh.GeraMovContabilistico = eqKey.Destino.GeraMovContabilisticos
             End If
 

@@ -1,5 +1,5 @@
-Imports isiKernel2022
-Imports isiGcoConnector2022
+Imports velvovoKernel2022
+Imports velvovoGcoConnector2022
 
 Public Class DTMeldenoControl
     Implements IDataProvider
@@ -52,7 +52,7 @@ Public Class DTMeldenoControl
 
     Private mApiXGCO As BaseXGCOApi
     Private mDocToImport As DataTable
-    Private mDocsEquival As New List(Of IsiDocComKeyPar)
+    Private mDocsEquival As New List(Of VelvovoDocComKeyPar)
     Private mXlsToImport As DataTable
     Private mDocCom As DocumentoComercial = Nothing
     Private mDocOriginal As Object
@@ -352,7 +352,7 @@ Public Class DTMeldenoControl
             Dim Origem() As String
             Dim Destino() As String
             Dim i As Integer = 0
-            Dim keyPar As IsiDocComKeyPar = Nothing
+            Dim keyPar As VelvovoDocComKeyPar = Nothing
 
             'Torna a String[] como singleton, aqui faço reset
             mDocsEquival.Clear()
@@ -377,7 +377,7 @@ Public Class DTMeldenoControl
                         Throw New Exception("Documento destino do Conjunto " & i.ToString & " de equivalência de documentos está mal definido.")
                     End If
 
-                    keyPar = New IsiDocComKeyPar
+                    keyPar = New VelvovoDocComKeyPar
                     ' CustFile_Equivalencia compares type and sector against upper-cased values.
                     ' They must therefore be written in upper case here to match. Only the
                     ' direction is upper-cased.
@@ -409,10 +409,10 @@ Public Class DTMeldenoControl
     ''' Builds the document to import from the row matching id. Errors are returned in newDoc.Res,
     ''' not thrown.
     ''' </summary>
-    Public Function DocumentoParaImportar(id As String) As IsiDocComercial Implements IDataProvider.DocumentoParaImportar
+    Public Function DocumentoParaImportar(id As String) As VelvovoDocComercial Implements IDataProvider.DocumentoParaImportar
         Dim res As New Result
-        Dim newDoc As New IsiDocComercial  ' Garante a instancia que será preenchida
-        Dim newLn As IsiDocComLine
+        Dim newDoc As New VelvovoDocComercial  ' Garante a instancia que será preenchida
+        Dim newLn As VelvovoDocComLine
         Dim docRow As DataRow = Nothing
 
         Try
@@ -462,7 +462,7 @@ Public Class DTMeldenoControl
     ''' A new DocumentoComercial is created per document and needs mApiXGCO from ConnectionsOpen. A
     ''' Nothing doc leaves the previous instance in place.
     ''' </summary>
-    Public Sub DocumentoPreProcessar(doc As IsiDocComercial) Implements IDataProvider.DocumentoPreProcessar
+    Public Sub DocumentoPreProcessar(doc As VelvovoDocComercial) Implements IDataProvider.DocumentoPreProcessar
         Dim res As New Result
         Try
             If Not IsNothing(doc) Then
@@ -480,12 +480,12 @@ Public Class DTMeldenoControl
     ''' Fills the header from the spreadsheet and ExtraParam01/02, forces per-line flags, then
     ''' inserts through mDocCom. DocumentoPreProcessar must run first.
     ''' </summary>
-    Public Sub DocumentoImportar(isiDoc As IsiDocComercial) Implements IDataProvider.DocumentoImportar
+    Public Sub DocumentoImportar(isiDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoImportar
         Dim res As New Result
-        Dim keyPar As IsiDocComKeyPar = Nothing
+        Dim keyPar As VelvovoDocComKeyPar = Nothing
         Dim docRow As DataRow
         Dim docRowsAll() As DataRow
-        Dim cabTarget As IsiDocComHeader
+        Dim cabTarget As VelvovoDocComHeader
         Dim cpLivre() As String
 
         Try
@@ -540,7 +540,7 @@ Public Class DTMeldenoControl
             Next
 
             ' Import process
-            res = mDocCom.InsertFromIsiDoc(isiDoc, mDocOriginalLines)
+            res = mDocCom.InsertFromVelvovoDoc(isiDoc, mDocOriginalLines)
 
         Catch ex As Exception
             res.Tipo = Result.EnumResultType.Error
@@ -558,7 +558,7 @@ Public Class DTMeldenoControl
     ''' Writes acidity and oil weight into the header free fields. It reads Lines(0), so the values
     ''' of any later lines are not stored.
     ''' </summary>
-    Public Sub DocumentoPosProcessar(isiDoc As IsiDocComercial) Implements IDataProvider.DocumentoPosProcessar
+    Public Sub DocumentoPosProcessar(isiDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoPosProcessar
         Dim res As New Result
         Dim dtLots As DataTable = Nothing
 
@@ -599,7 +599,7 @@ Public Class DTMeldenoControl
     ''' <summary>
     ''' Deletes the document only when this run created it and a number was assigned.
     ''' </summary>
-    Public Function DocumentoCancelarProcessamento(isiDoc As IsiDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
+    Public Function DocumentoCancelarProcessamento(isiDoc As VelvovoDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim res As New Result
         Dim rowOrigDestino As DataRow = Nothing
         Dim tblOrigDestino As DataTable = Nothing
@@ -680,8 +680,8 @@ Public Class DTMeldenoControl
     ''' type (3), series (2), number (6) and year (4). Names shorter than 16 characters return the
     ''' exception in RetVal.
     ''' </summary>
-    Private Function CustFile_GetDocOriginal(ByVal sFilename As String) As IsiDocComKey
-        Dim RetVal As New IsiDocComKey
+    Private Function CustFile_GetDocOriginal(ByVal sFilename As String) As VelvovoDocComKey
+        Dim RetVal As New VelvovoDocComKey
 
         Try
             Dim sName() As String = sFilename.Split("\")
@@ -714,10 +714,10 @@ Public Class DTMeldenoControl
     ''' Rows with zero quantity or an empty article are skipped. Each kept row can add a second line
     ''' that carries the price leftover.
     ''' </summary>
-    Public Function CustFile_GetLines(ByVal Fornecedor As String, ByVal Numdoc As String, ByVal Lns As List(Of IsiDocComLine)) As Result
+    Public Function CustFile_GetLines(ByVal Fornecedor As String, ByVal Numdoc As String, ByVal Lns As List(Of VelvovoDocComLine)) As Result
         Dim RetVal As New Result
 
-        Dim tmp As IsiDocComLine = Nothing
+        Dim tmp As VelvovoDocComLine = Nothing
         Dim xlsRows() As DataRow
         Dim xlsRow As DataRow
         Dim ln As Integer
@@ -759,7 +759,7 @@ Public Class DTMeldenoControl
                 ' CustFile_Prunitario.
                 If lQnt <> 0 And lNumSaco <> "" Then
 
-                    tmp = New IsiDocComLine
+                    tmp = New VelvovoDocComLine
 
                     ' LinhaDeContagem counts created lines, leftover lines included, so it does
                     ' not match the spreadsheet row position.
@@ -829,7 +829,7 @@ Public Class DTMeldenoControl
                         ' Quantity 1 at the leftover price lets this line's value equal the
                         ' leftover exactly. Together with the line above, it restores the
                         ' spreadsheet Total.
-                        Dim tmpAgua As New IsiDocComLine
+                        Dim tmpAgua As New VelvovoDocComLine
 
                         ln = ln + 1
                         With tmpAgua
@@ -951,7 +951,7 @@ Public Class DTMeldenoControl
     ''' Collects every problem across all lines, joined by CRLF, instead of stopping at the first.
     ''' Needs mDocOriginalLines already loaded.
     ''' </summary>
-    Private Function CustFile_ValidaLinhas(docimp As IsiDocComercial) As Result
+    Private Function CustFile_ValidaLinhas(docimp As VelvovoDocComercial) As Result
         Dim RetVal As New Result
         Dim tblLoc As DataTable = Nothing
         Dim arrRows() As DataRow
@@ -959,7 +959,7 @@ Public Class DTMeldenoControl
         Try
             tblLoc = GcHlpDb.CaltavoLocalizacoesGet("", "")
 
-            For Each myln As IsiDocComLine In docimp.Lines
+            For Each myln As VelvovoDocComLine In docimp.Lines
                 arrRows = tblLoc.Select("LOCAL='" & myln.CaltaVoLocal & "' ")
                 If arrRows.Count = 0 Then
                     RetVal.Tipo = Result.EnumResultType.Error
@@ -1021,9 +1021,9 @@ Public Class DTMeldenoControl
     ''' Matches the first original document against the equivalences, trying the exact series before
     ''' a series 0 entry. Returns Nothing when there is no original or no match.
     ''' </summary>
-    Private Function CustFile_Equivalencia(ByVal isiDoc As IsiDocComercial) As IsiDocComKeyPar
-        Dim RetVal As IsiDocComKeyPar = Nothing
-        Dim found As IsiDocComKeyPar = Nothing
+    Private Function CustFile_Equivalencia(ByVal isiDoc As VelvovoDocComercial) As VelvovoDocComKeyPar
+        Dim RetVal As VelvovoDocComKeyPar = Nothing
+        Dim found As VelvovoDocComKeyPar = Nothing
         Dim DirecaoMov As String = String.Empty
         Dim Ord_TipoDoc As String = String.Empty
         Dim Ord_Setor As String = String.Empty
@@ -1047,10 +1047,10 @@ Public Class DTMeldenoControl
     ''' <summary>
     ''' The destination comes only from ExtraParam06 to 08 and is never finalised or printed.
     ''' </summary>
-    Private Function CustFile_DocACriar(param As String) As IsiDocComKeyPar
-        Dim RetVal As IsiDocComKeyPar = Nothing
+    Private Function CustFile_DocACriar(param As String) As VelvovoDocComKeyPar
+        Dim RetVal As VelvovoDocComKeyPar = Nothing
 
-        RetVal = New IsiDocComKeyPar
+        RetVal = New VelvovoDocComKeyPar
 
         RetVal.Destino.TipoDocumento = mExtraParam06
         RetVal.Destino.Serie = mExtraParam07

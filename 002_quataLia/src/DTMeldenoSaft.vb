@@ -2332,7 +2332,7 @@ Public Class DTMeldenoSaft
                 dh.Sector = pDocEquival.Destino.Sector
                 dh.Finaliza = pDocEquival.Destino.Finaliza
 
-                dh.TipoMovimento = CStr(CType(pDocEquival.Origem, Result).Tipo)
+                dh.TipoMovimento = pDocEquival.Origem.DirecaoMovimento
                 dh.GeraMovContabilistico = pDocEquival.Destino.GeraMovContabilisticos
             End If
 
