@@ -18,6 +18,8 @@ Public Class Importer
 
     Public Function Create(provider As CustumerProviders) As IDataProvider
         Select Case provider
+            Case CustumerProviders.Tellelio
+                Return New DTTellelio
             Case CustumerProviders.CaltaVoEncMatPrima
                 Return New DTCaltaVoEncMatPrima
             Case CustumerProviders.DraroFen

@@ -101,6 +101,14 @@ Public Class GcHlpDb
         Dim fl As String = DbFile(source)
         If Not File.Exists(fl) Then Throw New FileNotFoundException("Base de dados não existe: " & fl)
         ds.ReadXml(fl, XmlReadMode.IgnoreSchema)
+        ' A value the file leaves out takes the column's default, as a row added by NewRow does.
+        For Each t As DataTable In ds.Tables
+            For Each r As DataRow In t.Rows
+                For Each c As DataColumn In t.Columns
+                    If IsDBNull(r(c)) Then r(c) = c.DefaultValue
+                Next
+            Next
+        Next
         ds.AcceptChanges()
         Return ds
     End Function
@@ -270,6 +278,26 @@ Public Class GcHlpDb
     Public Shared Sub RondaDocGcLinExtInsert(tipoDoc As String, numero As Integer, serie As Integer, ano As Integer, numeroOriginal As Integer, row As DataRow)
         Insert("RONDADOCGCLINEXT", row, "TPDOC", tipoDoc, "SERIE", serie, "NNUMDOC", numero, "ANO", ano, "NUMLINHA", numeroOriginal)
     End Sub
+
+#End Region
+
+#Region " Origin company (the ...Source connection) "
+
+    Public Shared Function DocGcCabSourceGenericQuery(filtro As String, ordem As String) As DataTable
+        Return Query("DOCGCCAB", filtro, ordem, True)
+    End Function
+
+    Public Shared Function DocGcLinSourceGenericGet(tipoDoc As String, numero As Integer, serie As Integer, ano As Integer) As DataTable
+        Return Query("DOCGCLIN", DocKey(tipoDoc, numero, serie, ano, "TPDOCUM"), "NUMLINHA", True)
+    End Function
+
+    Public Shared Sub DocGcCabSourceConvertidoUpd(tipoDoc As String, numero As Integer, serie As Integer, ano As Integer, convertido As Integer)
+        Update("DOCGCCAB", DocKey(tipoDoc, numero, serie, ano), Sub(r) r("CONVERTIDO") = convertido, True)
+    End Sub
+
+    Public Shared Function TerceirosSourceGenericQuery(filtro As String, ordem As String, cliente As Boolean) As DataTable
+        Return Query(If(cliente, "CLIENTES", "FORNECEDORES"), filtro, ordem, True)
+    End Function
 
 #End Region
 
