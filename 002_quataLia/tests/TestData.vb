@@ -1,6 +1,9 @@
 Imports System.IO.Compression
 Imports quataLia
 
+' The providers share GcHlpDb's connection fields (Shared), so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Input that the tests make: a folder, a company database, a spreadsheet, and a run of the library's example.</summary>
 Public Module TestData
 
