@@ -1,5 +1,6 @@
 Imports quataLia
 
+<Collection("GcHlpDb")>
 Public Class PelletraInventarioTests
 
     Private Function Settings(folder As String, xlsx As String) As String()

@@ -48,7 +48,7 @@ Public Class GcHlpDb
         "LEITURASCAB:ID,Terminal,DataSync,Terceiro,TerceiroNome,TipoMov,DocOrTipo,DocOrSerie,DocOrNumero,DocOrAno,Estado I",
         "LEITURAS:Terminal,DataSync,NumeroLinha I,Armazem,Artigo,DescLinTxt,Descricao,Estado I,Ordenaca I,DocOrigTipo,DocOrigAno I,DocOrigNumero I,DocOrigSerie I,PrecoUnitario D,Quantidade D,DescLin D,TpLinha I,Unidade,NossoLote,VossoLote,DataValidade,NumeroSerie,UnEmbalagem,UnTransporte,FactorEmb D,FactorTrp D,StockArm D,CtrlStock I,ArtOuDesc I,TipoMov,Tpterc I,Terceiro,DescCab D,Dest_TpDoc,Dest_Serie I,Dest_Sector,Dest_Finaliza,Dest_GeraCtb,Dest_Imprime,ArtAssoc",
         "RONDADOCGCCABEXT:TPDOC,SERIE I,NNUMDOC I,ANO I,CONTRAMARCA",
-        "RONDADOCGCLINEXT:TPDOC,SERIE I,NNUMDOC I,ANO I,NUMLINHA I"}
+        "RONDADOCGCLINEXT:TPDOC,SERIE I,NNUMDOC I,ANO I,NUMLINHA I,CAIXAS D,UNIDADES D"}
 
     ''' <summary>Header property names whose DOCGCCAB column has the ERP's own name.</summary>
     Friend Shared ReadOnly ColunasCab As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
