@@ -435,7 +435,7 @@ Public Class DTDraroFen
         Try
             row = DocToImportFindById(id)
             If Not IsNothing(row) Then
-                nameSplit = Split(row(1), "\")
+                nameSplit = Split(row(1), IO.Path.DirectorySeparatorChar)
                 ' RenameFile takes a bare name, so the last path segment plus "_PROC" is used and
                 ' the file stays in its folder. The row keeps the original path, and later steps
                 ' append "_PROC" to it.
@@ -525,7 +525,7 @@ Public Class DTDraroFen
         row = DocToImportFindById(id)
         If Not IsNothing(row) Then
 
-            nameSplit = Split(row(1), "\")
+            nameSplit = Split(row(1), IO.Path.DirectorySeparatorChar)
             ' The "_BAK" name takes the file out of later listings. Unlike the other steps, a
             ' rename failure here is not caught and reaches the caller.
             My.Computer.FileSystem.RenameFile(row(1) & "_PROC", nameSplit(UBound(nameSplit)) + "_BAK")
@@ -639,7 +639,7 @@ Public Class DTDraroFen
 
             row = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If Not IsNothing(row) Then
-                nameSplit = Split(row("FileName"), "\")
+                nameSplit = Split(row("FileName"), IO.Path.DirectorySeparatorChar)
                 My.Computer.FileSystem.RenameFile(row("FileName") & "_PROC",
                                                   nameSplit(UBound(nameSplit)))
             Else
@@ -908,7 +908,7 @@ Public Class DTDraroFen
             If Not IsNothing(xNode) Then dRow("Contacto") &= " " & xNode.InnerText
 
             xNode = xmlProcFile.SelectSingleNode("//Invoice/AddressInvoice/Address/PhoneNumber")
-            If Not IsNothing(xNode) Then dRow("Telefone") &= " " & xNode.InnerText
+            If Not IsNothing(xNode) Then dRow("Telefone") = xNode.InnerText
 
             xNode = xmlProcFile.SelectSingleNode("//Invoice/AddressInvoice/Address/PhoneNumberPrefix")
             ' The prefix is read after the number so it can be placed in front of it.
@@ -1060,7 +1060,7 @@ Public Class DTDraroFen
                         xLine.Armazem = mExtraParam03
                         xLine.Artigo = msg
                         xLine.Descricao = prod0("ItemKind")
-                        If d.Header.DocReference IsNot Nothing Or d.Header.DocReference <> "" Then
+                        If d.Header.DocReference IsNot Nothing AndAlso d.Header.DocReference <> "" Then
                             ' Each standalone service overwrites Reason and Observacoes, so the
                             ' last one processed wins.
                             d.Header.Reason = prod0("ItemName").ToString
