@@ -1061,8 +1061,8 @@ Public Class DTDraroFen
                         xLine.Artigo = msg
                         xLine.Descricao = prod0("ItemKind")
                         If d.Header.DocReference IsNot Nothing AndAlso d.Header.DocReference <> "" Then
-                            ' Each standalone service overwrites Reason and Observacoes, so the
-                            ' last one processed wins.
+                            ' Only a file that refers to a source invoice takes Reason and Observacoes
+                            ' from its standalone services; the last one processed wins.
                             d.Header.Reason = prod0("ItemName").ToString
                             d.Header.Observacoes = prod0("ItemName").ToString
                         End If

@@ -1,6 +1,9 @@
 Imports System.IO.Compression
 Imports quataLia
 
+' The providers share GcHlpDb's company database settings (Shared fields), so tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Input that the tests make: a folder, a company database, a spreadsheet, and a run of the library's example.</summary>
 Public Module TestData
 
