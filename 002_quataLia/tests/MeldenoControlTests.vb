@@ -1,6 +1,5 @@
 Imports quataLia
 
-<Collection("GcHlpDb")>
 Public Class MeldenoControlTests
 
     Private Shared ReadOnly Header As String() = {"Data", "No. Docum.", "Fornecedor", "Artigo", "Quantd.", "Unid.", "Preço Un.", "Armaz.", "Acidez", "Kgs Azeite", "Total"}

@@ -1,6 +1,5 @@
 Imports quataLia
 
-<Collection("GcHlpDb")>
 Public Class PelletraInventarioTests
 
     Private Function Settings(folder As String, xlsx As String) As String()

@@ -1,6 +1,5 @@
 Imports quataLia
 
-<Collection("GcHlpDb")>
 Public Class RondaEncFromPrimaveraTests
 
     Private Shared ReadOnly Header As String() = {"Data", "TipoDoc", "NumDoc", "NumLinha", "Entidade", "Artigo", "Armazem", "Quantidade", "PrecUnit", "CONTRAMARCA", "Caixas", "Unidades"}

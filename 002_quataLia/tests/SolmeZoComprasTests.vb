@@ -1,6 +1,5 @@
 Imports quataLia
 
-<Collection("GcHlpDb")>
 Public Class SolmeZoComprasTests
 
     Private mFolder As String
