@@ -196,10 +196,10 @@ Public Class DTMeldenoControl
                     ' read from it.
                     mXlsToImport = xView.ToTable
 
-                    ' One entry is added per supplier and number; that ID loads all rows of that
-                    ' supplier and number.
+                    ' One entry is added per spreadsheet row, so a document with several rows
+                    ' appears several times. Each of those IDs loads all rows of that supplier and
+                    ' number.
                     For Each ln As DataRow In mXlsToImport.Rows
-                        If mDocToImport.AsEnumerable().Any(Function(r) r("Terceiro") = ln("Fornecedor").ToString AndAlso r("DocOrNumero") = ln("No# Docum#").ToString) Then Continue For
                         Dim newln As DataRow = mDocToImport.NewRow
                         newln("ID") = lID
                         newln("DocOrNumero") = ln("No# Docum#").ToString
