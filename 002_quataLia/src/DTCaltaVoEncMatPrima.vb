@@ -396,7 +396,7 @@ Public Class DTCaltavoEncMatPrima
             If Not IsNothing(drd) Then
                 ' RenameFile takes a bare new name, not a path. The last path segment is used
                 ' so the file stays in the same folder with "_PROC" appended.
-                Dim tstr() As String = Split(drd(1), "\")
+                Dim tstr() As String = Split(drd(1), IO.Path.DirectorySeparatorChar)
                 ' Rename file to: {inputfilename}_PROC
                 My.Computer.FileSystem.RenameFile(drd("FileName"), tstr(UBound(tstr)) + "_PROC")
             Else
@@ -473,7 +473,7 @@ Public Class DTCaltavoEncMatPrima
 
         drd = DocToImportFindById(id)
         If Not IsNothing(drd) Then
-            Dim tstr() As String = Split(drd(1), "\")
+            Dim tstr() As String = Split(drd(1), IO.Path.DirectorySeparatorChar)
             ' Moving "_PROC" to "_BAK" takes the file out of the TXT listing for good. An
             ' unknown ID returns Ok without doing anything.
             My.Computer.FileSystem.RenameFile(drd(1) & "_PROC", tstr(UBound(tstr)) + "_BAK")
@@ -801,7 +801,7 @@ Public Class DTCaltavoEncMatPrima
 
             drd = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If Not IsNothing(drd) Then
-                stmp = Split(drd("FileName"), "\")
+                stmp = Split(drd("FileName"), IO.Path.DirectorySeparatorChar)
                 ' Renaming "_PROC" back to the original name puts the file into the next
                 ' listing, so it can be imported again.
                 My.Computer.FileSystem.RenameFile(drd("FileName") & "_PROC", stmp(UBound(stmp)))
@@ -863,7 +863,7 @@ Public Class DTCaltavoEncMatPrima
         ' Possíveis documentos Origem. Do ficheiro Devolve o documento original associado ás linhas importadas.
         CustFile_GetDocOriginal = New velvovoGcoConnector2022.VelvovoDocComKey
         Try
-            Dim lstr() As String = sFilename.Split("\")
+            Dim lstr() As String = sFilename.Split(IO.Path.DirectorySeparatorChar)
             Dim fname As String = lstr(UBound(lstr))
             With CustFile_GetDocOriginal
                 ' Fixed positions in the file name. Character 0 is skipped, 1-3 give the
@@ -904,8 +904,8 @@ Public Class DTCaltavoEncMatPrima
                 lncount += 1
                 If lncount = 1 Then Continue For ' Hearders provides information not really needed.
                 'Processar linha
-                If stmp.Length = 0 Then Continue For ' Ignora linhas vazias
                 CodBarras = stmp.Replace(Convert.ToString(Chr(13)), "")
+                If CodBarras.Length = 0 Then Continue For ' Ignora linhas vazias
                 ' Each data line is barcode|our lot|their lot|roll|location|quantity. Example:
                 ' "123|L1|V1|R1|A01|5". A line with fewer than six fields throws, and the
                 ' whole message is then replaced by the exception text. Lines added before
