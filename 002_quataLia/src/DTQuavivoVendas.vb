@@ -370,7 +370,7 @@ Public Class DTQuavivoVendas
         Try
             row = DocToImportFindById(id)
             If Not IsNothing(row) Then
-                sParts = Split(row(1), "\")
+                sParts = Split(row(1), IO.Path.DirectorySeparatorChar)
                 ' The new name has no path, so the file stays in its folder with _PROC appended,
                 ' for example V1.TXT becomes V1.TXT_PROC.
                 My.Computer.FileSystem.RenameFile(row("FileName"), sParts(UBound(sParts)) & "_PROC")
@@ -404,6 +404,13 @@ Public Class DTQuavivoVendas
             res.Header.ExternalId = id
 
             If resFile.Tipo = EnumResultType.Sucesso Then
+                Dim ocKey As VelvovoDocComKey = CustFile_GetDocOriginal(row("FileName"))
+                If ocKey.Tipo = EnumResultType.Sucesso Then
+                    res.DocsOriginais.Add(ocKey)
+                Else
+                    resFile.Tipo = EnumResultType.Falha
+                    resFile.Mensagem = errDocOrigId & vbNewLine & ocKey.Mensagem
+                End If
             End If
 
             If resFile.Tipo = EnumResultType.Sucesso Then resFile = CustFile_LoadToVelvovoDoc(row("Filename"), res)
@@ -435,7 +442,7 @@ Public Class DTQuavivoVendas
 
         row = DocToImportFindById(id)
         If Not IsNothing(row) Then
-            sParts = Split(row(1), "\")
+            sParts = Split(row(1), IO.Path.DirectorySeparatorChar)
             ' Renames name_PROC to name_BAK. There is no catch here, so a failed rename reaches
             ' the caller; an unknown ID returns success without renaming.
             My.Computer.FileSystem.RenameFile(row(1) & "_PROC", sParts(UBound(sParts)) & "_BAK")
@@ -688,7 +695,7 @@ Public Class DTQuavivoVendas
 
             row = DocToImportFindById(velvovoDoc.Header.ExternalId)
             If Not IsNothing(row) Then
-                sParts = Split(row("FileName"), "\")
+                sParts = Split(row("FileName"), IO.Path.DirectorySeparatorChar)
                 ' Renaming _PROC back to the original name puts the file into the next listing
                 ' again.
                 My.Computer.FileSystem.RenameFile(row("FileName") & "_PROC", sParts(UBound(sParts)))
@@ -768,7 +775,7 @@ Public Class DTQuavivoVendas
                 Dim linfields() As String = {}
                 If res.Tipo = EnumResultType.Sucesso Then
                     orilines = CustFile_GetLinesTipo(vMyCfg, "T", 1)
-                    If orilines.Length >= 0 Then
+                    If orilines.Length > 0 Then
                         finalfields = orilines(0).Split("^")
                     Else
                         ' Não existe cabeçalho de equivalência.
@@ -1201,7 +1208,7 @@ Public Class DTQuavivoVendas
         Dim oDocOri As New VelvovoDocComKey
 
         Try
-            Dim sParts() As String = sFilename.Split("\")
+            Dim sParts() As String = sFilename.Split(IO.Path.DirectorySeparatorChar)
             Dim sOriFile As String = sParts(UBound(sParts))
 
             With oDocOri
@@ -1269,7 +1276,7 @@ Public Class DTQuavivoVendas
 
                     If Not GcHlpDb.ArtigoTemExistenciaSuficiente(l.Artigo, l.Quantidade, l.Armazem) Then
                         res.Tipo = EnumResultType.Falha
-                        res.Mensagem &= IIf(res.Mensagem.Length = 0, String.Format(errNoStock, l.Artigo, l.LinhaDeContagem, docimp.Header.Terceiro), vbNewLine & String.Format(errNoStock, l.Artigo, l.LinhaDeContagem, l.Armazem))
+                        res.Mensagem &= IIf(res.Mensagem.Length = 0, String.Format(errNoStock, l.Artigo, l.LinhaDeContagem, l.Armazem), vbNewLine & String.Format(errNoStock, l.Artigo, l.LinhaDeContagem, l.Armazem))
                     End If
                 End If
             Next

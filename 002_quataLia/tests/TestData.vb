@@ -1,6 +1,8 @@
 Imports System.IO.Compression
 Imports quataLia
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Input that the tests make: a folder, a company database, a spreadsheet, and a run of the library's example.</summary>
 Public Module TestData
 
