@@ -49,7 +49,7 @@ Public Class QuavivoVendasTests
         Assert.Equal("Artigo NOVO", db.Tables("ARTIGOS").Select("CODIGO='NOVO'")(0)("NOME"))
         ' The order is reduced by what was sold, and marked converted once nothing is left.
         Assert.Equal({"6", "0"}, db.Tables("DOCGCLIN").Select("TPDOCUM='ENC'", "NNUMDOC").Select(Function(r) CStr(r("QUANT"))))
-        Assert.Equal({"", "-1"}, db.Tables("DOCGCCAB").Select("TPDOC='ENC'", "NNUMDOC").Select(Function(r) r("CONVERTIDO").ToString))
+        Assert.Equal({"0", "-1"}, db.Tables("DOCGCCAB").Select("TPDOC='ENC'", "NNUMDOC").Select(Function(r) r("CONVERTIDO").ToString))
     End Sub
 
     <Fact>

@@ -43,12 +43,13 @@ Public Class DocumentoComercial
             h.Ano = data.Year
             Dim cab As DataTable = ds.Tables("DOCGCCAB")
             Dim chave As String = GcHlpDb.Eq("TPDOC", h.TipoDocumento) & " AND SERIE=" & h.Serie & " AND ANO=" & h.Ano
+            Dim numero As Integer = h.NossoNoDocumento
             If h.NumeracaoExterna Then
-                If cab.Select(chave & " AND NNUMDOC=" & h.NossoNoDocumento).Length > 0 Then
-                    Return Falha("Documento " & h.TipoDocumento & "/" & h.Serie & "/" & h.NossoNoDocumento & "/" & h.Ano & " já existe.")
+                If cab.Select(chave & " AND NNUMDOC=" & numero).Length > 0 Then
+                    Return Falha("Documento " & h.TipoDocumento & "/" & h.Serie & "/" & numero & "/" & h.Ano & " já existe.")
                 End If
             Else
-                h.NossoNoDocumento = cab.Select(chave).Select(Function(r) CInt(r("NNUMDOC"))).DefaultIfEmpty(0).Max() + 1
+                numero = cab.Select(chave).Select(Function(r) CInt(r("NNUMDOC"))).DefaultIfEmpty(0).Max() + 1
             End If
 
             For Each l As VelvovoDocComLine In doc.Lines
@@ -73,6 +74,8 @@ Public Class DocumentoComercial
                 End If
             End If
 
+            ' The number is given to the header only once nothing can refuse the document.
+            h.NossoNoDocumento = numero
             Dim row As DataRow = cab.NewRow()
             For Each p As Reflection.PropertyInfo In GetType(VelvovoDocComHeader).GetProperties()
                 Dim v As Object = p.GetValue(h)
