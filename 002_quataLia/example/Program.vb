@@ -11,6 +11,7 @@ Imports velvovoGcoConnector2022
 Public Module Program
 
     Public Function Main(args As String()) As Integer
+        Console.OutputEncoding = New Text.UTF8Encoding(False)
         If args.Length < 2 Then
             Console.WriteLine("Uso: quataLiaExample <" & String.Join("|", [Enum].GetNames(GetType(Importer.CustumerProviders))) & "> <ficheiro de parâmetros>")
             Return 1
