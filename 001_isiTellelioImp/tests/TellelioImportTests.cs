@@ -29,7 +29,7 @@ namespace isiTellelioImp.Tests
             Assert.Contains("Importação de 4 documentos.", log);
             foreach (var doc in new[] { "FT/1/1", "FT/1/2", "VFA/1/1" })
                 Assert.Contains("Importação gerou documento: " + doc, log);
-            Assert.Contains("Importação gerou erro: Documento com ID 4 não tem documento de equivalência. Não foi processado.", log);
+            Assert.Contains("Importação gerou erro: Documento com ID 3 não tem documento de equivalência. Não foi processado.", log);
             Assert.Contains("Cancelamento de Importação terminou com exito.", log);
 
             var lines = Table(dir, "NEXT", "DOCGCLIN").Rows.Cast<DataRow>().ToList();

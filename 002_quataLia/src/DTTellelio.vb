@@ -112,7 +112,7 @@ Public Class DTTellelio
             Dim vendas As List(Of String) = Lista(ExtraParam01)
             Dim compras As List(Of String) = Lista(ExtraParam02)
             Dim sectores As List(Of String) = Lista(ExtraParam10)
-            For Each r As DataRow In GcHlpDb.DocGcCabSourceGenericQuery("CONVERTIDO=0", "DATA, TPDOC, SERIE, NNUMDOC").Rows
+            For Each r As DataRow In GcHlpDb.DocGcCabSourceGenericQuery("CONVERTIDO=0", "ANO, TPDOC, SERIE, NNUMDOC").Rows
                 Dim tipo As String = r("TPDOC").ToString.ToUpper
                 Dim venda As Boolean = vendas.Contains(tipo) AndAlso sectores.Contains(r("SECTOR").ToString.ToUpper)
                 If Not venda AndAlso Not compras.Contains(tipo) Then
@@ -274,7 +274,7 @@ Public Class DTTellelio
     Public Function DocumentoCancelarProcessamento(velvovoDoc As VelvovoDocComercial) As Result Implements IDataProvider.DocumentoCancelarProcessamento
         Dim Lres As New Result(Result.EnumResultType.Ok, "")
         Try
-            If velvovoDoc.Header.NossoNoDocumento <> 0 AndAlso velvovoDoc.Header.CriouDocumento Then
+            If velvovoDoc.Header.NossoNoDocumento <> 0 Then
                 With velvovoDoc.Header
                     Lres = mDocCom.Delete(.TipoDocumento, .NossoNoDocumento, .Serie, .Ano)
                 End With
