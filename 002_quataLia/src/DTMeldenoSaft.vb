@@ -667,10 +667,9 @@ Public Class DTMeldenoSaft
             Dim nameSpaceManager As New XmlNamespaceManager(mxmlProcFile.NameTable)
             nameSpaceManager.AddNamespace("ab", "urn:OECD:StandardAuditFile-Tax:PT_1.04_01")
 
-            ' contains() selects every Invoice whose InvoiceNo includes the listed number, not
-            ' only an exact match, so "FT A/1" also matches "FT A/10". The header and line readers
-            ' then go through all of the selected invoices.
-            xNodes = mxmlProcFile.SelectNodes("descendant::ab:Invoice[contains(ab:InvoiceNo,'" & pListaDoc.Item("Filename").ToString & "')]", nameSpaceManager)
+            ' Selects the Invoice whose InvoiceNo is the listed number (an exact match, so "FT A/1"
+            ' does not also select "FT A/10").
+            xNodes = mxmlProcFile.SelectNodes("descendant::ab:Invoice[ab:InvoiceNo='" & pListaDoc.Item("Filename").ToString & "']", nameSpaceManager)
 
             ' The header is read first: it sets Terceiro from CustomerID, which the customer query
             ' needs, and it picks the destination document from the equivalence rules. Each later
@@ -1795,9 +1794,7 @@ Public Class DTMeldenoSaft
         Dim arrAgrupaArts As String() = mExtraParam07.Split(";")
 
         Try
-            ' nodes can hold more than one Invoice because of the contains() query in
-            ' DocumentoParaImportar. The lines of every selected invoice go into this one
-            ' document.
+            ' nodes holds the one Invoice that DocumentoParaImportar selected by its InvoiceNo.
             For Each node As Object In nodes
 
                 For Each child As XmlNode In node.ChildNodes

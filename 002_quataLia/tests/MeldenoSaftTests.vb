@@ -60,6 +60,16 @@ Public Class MeldenoSaftTests
     End Sub
 
     <Fact>
+    Public Sub EachInvoiceIsReadAloneEvenWhenItsNumberStartsAnother()
+        Dim r = Run(Invoice("FT A/1", "N", "FT", "CUST1", "12.30", Line(1, "ART1", "Pão", "10.00")) &
+                    Invoice("FT A/10", "N", "FT", "CUST1", "6.15", Line(1, "GASOLEO", "Gasóleo", "5.00")))
+
+        Assert.Equal({"1", "10"}, r.Item2.Tables("DOCGCCAB").Select("", "NNUMDOC").Select(Function(c) c("NNUMDOC").ToString()))
+        Assert.Equal({"ART1"}, r.Item2.Tables("DOCGCLIN").Select("NNUMDOC=1").Select(Function(l) CStr(l("ARTIGO"))))
+        Assert.Equal({"GASOLEO"}, r.Item2.Tables("DOCGCLIN").Select("NNUMDOC=10").Select(Function(l) CStr(l("ARTIGO"))))
+    End Sub
+
+    <Fact>
     Public Sub InvoiceTypeWithoutRuleIsNotImported()
         Dim r = Run(Invoice("NC B/3", "N", "NC", "CUST1", "12.30", Line(1, "ART1", "Pão", "10.00")))
 
