@@ -71,7 +71,7 @@ Public Class DTCaltavoEncMatPrima
     Private mDocOriginalCpLiv As DataTable
     ''' <summary>
     ''' Becomes True after the order line quantities are written back, and decides whether a
-    ''' cancel restores them. The shown code never sets it back to False.
+    ''' cancel restores them. It belongs to one document: DocumentoParaImportar sets it back to False.
     ''' </summary>
     Private mAlterouLinhasOriginal As Boolean = False
 
@@ -421,6 +421,7 @@ Public Class DTCaltavoEncMatPrima
         Dim DocComercial As New velvovoGcoConnector2022.VelvovoDocComercial
         Dim res As New velvovoKernel2022.Result(velvovoKernel2022.Result.EnumResultType.Ok, "")
         Dim dr As DataRow = Nothing
+        mAlterouLinhasOriginal = False
 
         Try
             ' Find Document Description
@@ -603,6 +604,11 @@ Public Class DTCaltavoEncMatPrima
                 For Each ln As velvovoGcoConnector2022.VelvovoDocComLine In velvovoDoc.Lines
                     newQnt = ln.QuantidadeOriginal
                     dra = dtr.Select("ARTIGO='" + ln.Artigo + "' ")
+                    ' What the order holds of this article before this line reduces it.
+                    Dim SomaTt As Double = 0
+                    For Each dr In dra
+                        SomaTt += dr("QUANT")
+                    Next
                     For Each dr In dra
                         If newQnt > 0 Then
                             If dr("QUANT") > 0 Then
@@ -628,10 +634,6 @@ Public Class DTCaltavoEncMatPrima
                     ' the last shortage found.
                     If newQnt > 0 Then
                         ' Não existe quantidade suficiente na origem para importar.
-                        Dim SomaTt As Double = 0
-                        For Each dr In dra
-                            SomaTt += dr("QUANT")
-                        Next
                         res.Tipo = velvovoKernel2022.Result.EnumResultType.Err
                         res.Mensagem = String.Format(errNoQntSuficiente, ln.Quantidade, ln.Artigo, SomaTt, velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
                     End If
@@ -663,7 +665,7 @@ Public Class DTCaltavoEncMatPrima
             If mAlterouLinhasOriginal Then
                 ' The order counts as fully converted only when no line has QUANT above zero.
                 ' DocGcCabConvertidoUpd is then called with -1. DocumentoCancelarProcessamento
-                ' later resets that same flag to 0.
+                ' resets that same flag to 0 when it restores the order lines.
                 Dim DocEstaCompleto As Boolean = True
                 For Each dr In dtr.Rows
                     If dr("QUANT") > 0 Then
@@ -786,13 +788,13 @@ Public Class DTCaltavoEncMatPrima
                     ' Isto nem sequer será teoricamente possível
                 End If
 
-            End If
-            ' Descarta estado de conversão total
-            velvovoGcoConnector2022.GcHlpDb.DocGcCabConvertidoUpd(velvovoDoc.DocsOriginais(0).TipoDocumento,
+                ' Descarta estado de conversão total
+                velvovoGcoConnector2022.GcHlpDb.DocGcCabConvertidoUpd(velvovoDoc.DocsOriginais(0).TipoDocumento,
                                                                                        velvovoDoc.DocsOriginais(0).Numero,
                                                                                        velvovoDoc.DocsOriginais(0).Serie,
                                                                                        velvovoDoc.DocsOriginais(0).Ano,
                                                                                        0)
+            End If
             ' Releases the order held since DocumentoPreProcessar, the same as at the end of
             ' post-processing.
             If Not IsNothing(mDocOriginal) Then mDocCom.Release(mDocOriginal)

@@ -407,6 +407,9 @@ Public Class DTQuavivoVendas
                 Dim ocKey As VelvovoDocComKey = CustFile_GetDocOriginal(row("FileName"))
                 If ocKey.Tipo = EnumResultType.Sucesso Then
                     res.DocsOriginais.Add(ocKey)
+                    ' This file's own order, whose header CustFile_LoadToVelvovoDoc copies.
+                    mDocCom = New DocumentoComercial(mApiXGCO)
+                    mDocOriginal = mDocCom.Load(ocKey.TipoDocumento, ocKey.Numero, ocKey.Serie, ocKey.Ano, resFile)
                 Else
                     resFile.Tipo = EnumResultType.Falha
                     resFile.Mensagem = errDocOrigId & vbNewLine & ocKey.Mensagem

@@ -25,6 +25,15 @@ Public Class CaltaVoEncMatPrimaTests
         Return folder
     End Function
 
+    ''' <summary>Two pick files for the order, <paramref name="first"/> listed first (the first character of a name is not read).</summary>
+    Private Sub WriteListedInOrder(folder As String, first As String, second As String)
+        File.WriteAllText(Path.Combine(folder, "LENC010001232024.TXT"), "")
+        File.WriteAllText(Path.Combine(folder, "MENC010001232024.TXT"), "")
+        Dim listed = FileIO.FileSystem.GetFiles(folder, FileIO.SearchOption.SearchTopLevelOnly, "*.TXT")
+        File.WriteAllText(listed(0), Cabecalho & vbLf & first)
+        File.WriteAllText(listed(1), Cabecalho & vbLf & second)
+    End Sub
+
     <Fact>
     Public Sub TwoPickFilesBecomeTransfersAgainstTheOrder()
         Dim folder As String = NewCompany()
@@ -55,12 +64,14 @@ Public Class CaltaVoEncMatPrimaTests
     End Sub
 
     <Fact>
-    Public Sub PartialPickLeavesTheRestOnTheOrder()
+    Public Sub PartialPickLeavesTheRestOnTheOrderAndMoreThanTheRestIsRefused()
         Dim folder As String = NewCompany()
-        File.WriteAllText(Path.Combine(folder, "LENC010001232024.TXT"), Cabecalho & vbLf & "5601234000017|L2401|FL77|R01|A01|4")
+        WriteListedInOrder(folder, "5601234000017|L2401|FL77|R01|A01|4", "5601234000017|L2401|FL77|R01|A01|7")
 
-        Assert.Contains("Documento: TRF/1/1", Run(folder))
+        Dim out As String = Run(folder)
 
+        Assert.Contains("Documento: TRF/1/1", out)
+        Assert.Contains("A quantidade 7 importada do artigo MP1, é superior á quantidade 6 existente", out)
         Dim db As DataSet = ReadDb(folder, "EMP")
         Assert.Equal({"6", "3"}, db.Tables("DOCGCLIN").Select("TPDOCUM='ENC'", "NUMLINHA").Select(Function(r) CStr(r("QUANT"))))
         Assert.NotEqual("-1", db.Tables("DOCGCCAB").Select("TPDOC='ENC'")(0)("CONVERTIDO").ToString)
@@ -78,6 +89,21 @@ Public Class CaltaVoEncMatPrimaTests
         Assert.Contains("Cancelamento: ok", out)
         Assert.True(File.Exists(txt))
         Assert.Empty(ReadDb(folder, "EMP").Tables("DOCGCCAB").Select("TPDOC='TRF'"))
+    End Sub
+
+    <Fact>
+    Public Sub RefusedFileLeavesTheOrderAsAnEarlierFileLeftIt()
+        Dim folder As String = NewCompany()
+        WriteListedInOrder(folder, "5601234000017|L2401|FL77|R01|A01|10" & vbLf & "5601234000024|L2402|FL78|R02|A02|3",
+                           "5601234000017|L2401|FL77|R01|A01|2" & vbLf & "999|L1|F1|R1|A01|1")
+
+        Dim out As String = Run(folder)
+
+        Assert.Contains("Documento: TRF/1/1", out)
+        Assert.Contains("Código de Barras < 999 > sem artigo associado.", out)
+        Dim db As DataSet = ReadDb(folder, "EMP")
+        Assert.Equal({"0", "0"}, db.Tables("DOCGCLIN").Select("TPDOCUM='ENC'", "NUMLINHA").Select(Function(r) CStr(r("QUANT"))))
+        Assert.Equal("-1", db.Tables("DOCGCCAB").Select("TPDOC='ENC'")(0)("CONVERTIDO").ToString)
     End Sub
 
     <Fact>

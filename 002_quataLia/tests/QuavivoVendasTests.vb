@@ -22,9 +22,9 @@ Public Class QuavivoVendasTests
                 "CLIENTES:CODIGO=BASE;NUMERO=1;NOME=Base;DESCCOMP=0", "CLIENTES:CODIGO=C1;NUMERO=2;NOME=Cliente Um;NCONTRIB=500000001;DESCCOMP=0;REGIVA=1",
                 "ARTIGOS:CODIGO=BASE;NUMERO=1;NOME=Base;UNIDADEV=UN;TAXAIVA=23", "ARTIGOS:CODIGO=A1;NUMERO=2;NOME=Camisa;UNIDADEV=UN;TAXAIVA=23",
                 "STOCK:ARTIGO=A1;ARMAZEM=ARM1;STOCK=50", "STOCK:ARTIGO=NOVO;ARMAZEM=ARM1;STOCK=1", "CALTAVOLOCALIZACOES:LOCAL=",
-                "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=123;ANO=2024;DATA=10-01-2024;TERCEIRO=C1",
+                "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=123;ANO=2024;DATA=10-01-2024;TERCEIRO=C1;PROCESSO=P123;MORADADESCARGA=Rua 123",
                 "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=123;ANO=2024;NUMLINHA=1;ARTIGO=A1;QUANT=10;QTDORIG=10;ARMAZEM=ARM1;PRUNIT=2.5",
-                "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=124;ANO=2024;DATA=11-01-2024;TERCEIRO=C1",
+                "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=124;ANO=2024;DATA=11-01-2024;TERCEIRO=C1;PROCESSO=P124;MORADADESCARGA=Rua 124",
                 "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=124;ANO=2024;NUMLINHA=1;ARTIGO=NOVO;QUANT=2;QTDORIG=2;ARMAZEM=ARM1;PRUNIT=7")
         Return folder
     End Function
@@ -47,6 +47,11 @@ Public Class QuavivoVendasTests
         Assert.Equal({"A1/4/ARM1/2,5/123", "NOVO/1/ARM1/7/124", "NOVO/1/ARM1/7/124"},
                      db.Tables("DOCGCLIN").Select("TPDOCUM='GT'").Select(Function(r) r("ARTIGO") & "/" & r("QUANT") & "/" & r("ARMAZEM") & "/" & r("PRUNIT") & "/" & r("ORNUM")).OrderBy(Function(x) x))
         Assert.Equal("Artigo NOVO", db.Tables("ARTIGOS").Select("CODIGO='NOVO'")(0)("NOME"))
+        ' Each document carries its own order's header.
+        Assert.All(db.Tables("DOCGCCAB").Select("TPDOC='GT'"), Sub(c)
+                                                                     Dim ornum = db.Tables("DOCGCLIN").Select("TPDOCUM='GT' AND NNUMDOC=" & c("NNUMDOC"))(0)("ORNUM")
+                                                                     Assert.Equal("P" & ornum & "/Rua " & ornum, c("PROCESSO") & "/" & c("MORADADESCARGA"))
+                                                                 End Sub)
         ' The order is reduced by what was sold, and marked converted once nothing is left.
         Assert.Equal({"6", "0"}, db.Tables("DOCGCLIN").Select("TPDOCUM='ENC'", "NNUMDOC").Select(Function(r) CStr(r("QUANT"))))
         Assert.Equal({"0", "-1"}, db.Tables("DOCGCCAB").Select("TPDOC='ENC'", "NNUMDOC").Select(Function(r) r("CONVERTIDO").ToString))
