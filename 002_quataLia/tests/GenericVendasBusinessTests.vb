@@ -9,7 +9,7 @@ Public Class GenericVendasBusinessTests
             "CLIENTES:CODIGO=C1;NOME=Cliente;VENDEDOR=V1;NCONTRIB=501;REGIVA=1;DESCCOMP=0",
             "ARTIGOS:CODIGO=ART1;NOME=Parafuso;UNIDADEV=UN;PRECO=2;TAXAIVA=23", "ARTIGOS:CODIGO=ART2;NOME=Porca;UNIDADEV=UN;PRECO=1;TAXAIVA=23",
             "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=5;ANO=2024;TERCEIRO=C1;TIPOTERCEIRO=2;MORADADESCARGA=Rua A;OBSERVACOES=Urgente;DATACARGA=01-02-2024;HORACARGA=09:00;MOEDA=EUR",
-            "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=5;ANO=2024;NUMLINHA=1;ARTIGO=ART1;QUANT=5;QTDORIG=5",
+            "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=5;ANO=2024;NUMLINHA=1;ARTIGO=ART1;QUANT=5;QTDORIG=5;PRUNIT=6.5",
             "DOCGCCABCPLIVRES:TIPODOC=ENC;SERIE=1;NDOC=5;ANO=2024;CL01=Obra 7"}.Concat(leituras).ToArray())
         Return folder
     End Function
@@ -35,7 +35,8 @@ Public Class GenericVendasBusinessTests
 
     <Fact>
     Public Sub PendingBatchesBecomeDocumentsByEquivalence()
-        Dim folder As String = NewCompany(Lote(1, "S", 3).Concat(Lote(2, "S", 4, Original)).ToArray())
+        Dim folder As String = NewCompany(Lote(1, "S", 3).Concat(Lote(2, "S", 4, Original, ";Ordenaca=2")).
+            Concat({"DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=5;ANO=2024;NUMLINHA=2;ARTIGO=ART1;QUANT=9;QTDORIG=9;PRUNIT=18;TAXADESCONTO=10"}).ToArray())
 
         Dim out As String = Run(folder, ",,,S;GR,1,LOJA,S", "ENC,1,,S;GT,2,ARMZ,N")
 
@@ -47,7 +48,9 @@ Public Class GenericVendasBusinessTests
         Assert.True(CBool(gr("FINALIZA")))
         Assert.Equal({"ARMZ", "Rua A", "Urgente", "01-02-2024", "09:00", "1"}, {gt("SECTOR"), gt("MORADADESCARGA"), gt("OBSERVACOES"), gt("DATACARGA"), gt("HORACARGA"), gt("REGIMEIVA")})
         Assert.Equal("Obra 7", db.Tables("DOCGCCABCPLIVRES").Select("TIPODOC='GT' AND NDOC=1")(0)("CL01"))
-        Assert.Equal("ENC", db.Tables("DOCGCLIN").Select("TPDOCUM='GT'")(0)("ORDOC"))
+        ' The line takes the price and discount of the order line that it names.
+        Dim gtLin As DataRow = db.Tables("DOCGCLIN").Select("TPDOCUM='GT'")(0)
+        Assert.Equal({"ENC", "18", "10"}, {gtLin("ORDOC"), gtLin("PRUNIT").ToString, gtLin("TAXADESCONTO").ToString})
         Assert.Equal({2, 2}, Estados(folder))
     End Sub
 

@@ -22,7 +22,7 @@ Public Class DocumentoComercial
     ''' Writes the document: checks the third party (by TipoTerceiro, or the document type's) and the
     ''' articles, takes the year from Data and the next number of type, series and year (or the given
     ''' one with NumeracaoExterna), fills what the UseDefault* flags ask from the article and third
-    ''' party, links lines to <paramref name="linhasOriginal"/> by article, and numbers the lines.
+    ''' party, links lines to <paramref name="linhasOriginal"/> and takes from them what is left to the ERP, and numbers the lines.
     ''' </summary>
     Public Function InsertFromVelvovoDoc(doc As VelvovoDocComercial, linhasOriginal As DataTable) As Result
         Try
@@ -55,11 +55,16 @@ Public Class DocumentoComercial
             For Each l As VelvovoDocComLine In doc.Lines
                 Dim erro As String = LinhaDefaults(ds, l, terc, tipoTerc)
                 If erro <> "" Then Return Falha(erro)
-                If l.OrDoc = "" AndAlso linhasOriginal IsNot Nothing AndAlso l.Artigo <> "" Then
-                    For Each o As DataRow In linhasOriginal.Select(GcHlpDb.Eq("ARTIGO", l.Artigo))
-                        l.OrDoc = o("TPDOCUM") : l.OrNum = o("NNUMDOC") : l.OrSerie = o("SERIE") : l.OrAno = o("ANO")
-                        Exit For
-                    Next
+                If linhasOriginal IsNot Nothing AndAlso l.Artigo <> "" Then
+                    ' The original line that the line names, else the first of its article; a price or
+                    ' discount left at 0 and not defaulted is taken from it.
+                    Dim o As DataRow = linhasOriginal.Select(If(l.OrDoc = "", "FALSE", GcHlpDb.DocKey(l.OrDoc, l.OrNum, l.OrSerie, l.OrAno, "TPDOCUM") & " AND NUMLINHA=" & l.NumeroOriginal)) _
+                        .Concat(linhasOriginal.Select(GcHlpDb.Eq("ARTIGO", l.Artigo))).FirstOrDefault()
+                    If o IsNot Nothing Then
+                        If l.OrDoc = "" Then l.OrDoc = o("TPDOCUM") : l.OrNum = o("NNUMDOC") : l.OrSerie = o("SERIE") : l.OrAno = o("ANO")
+                        If l.PrecoUnitario = 0 AndAlso Not l.UseDefaultPrecoUnitario Then l.PrecoUnitario = o("PRUNIT")
+                        If l.TaxaDesconto = 0 AndAlso Not l.UseDefaultDesconto Then l.TaxaDesconto = o("TAXADESCONTO")
+                    End If
                 End If
             Next
             If h.SaftAjustaTotais AndAlso CodArtAjustes <> "" Then
@@ -76,6 +81,7 @@ Public Class DocumentoComercial
 
             ' The number is given to the header only once nothing can refuse the document.
             h.NossoNoDocumento = numero
+            h.CriouDocumento = True
             Dim row As DataRow = cab.NewRow()
             For Each p As Reflection.PropertyInfo In GetType(VelvovoDocComHeader).GetProperties()
                 Dim v As Object = p.GetValue(h)
@@ -90,7 +96,6 @@ Public Class DocumentoComercial
                     l.Armazem, l.PrecoUnitario, l.Unidade, l.TaxaIva, l.TaxaDesconto, l.TipoDeLinha, l.Estado, l.NossoLote, l.VossoLote, l.OrDoc, l.OrSerie, l.OrNum, l.OrAno)
             Next
             GcHlpDb.Save(ds)
-            h.CriouDocumento = True
             Return New Result()
         Catch ex As Exception
             Return Falha(ex.Message)
