@@ -58,8 +58,9 @@ Public Class DocumentoComercial
                 If linhasOriginal IsNot Nothing AndAlso l.Artigo <> "" Then
                     ' The original line that the line names, else the first of its article; a price or
                     ' discount left at 0 and not defaulted is taken from it.
-                    Dim o As DataRow = linhasOriginal.Select(If(l.OrDoc = "", "FALSE", GcHlpDb.DocKey(l.OrDoc, l.OrNum, l.OrSerie, l.OrAno, "TPDOCUM") & " AND NUMLINHA=" & l.NumeroOriginal)) _
-                        .Concat(linhasOriginal.Select(GcHlpDb.Eq("ARTIGO", l.Artigo))).FirstOrDefault()
+                    Dim o As DataRow = Nothing
+                    If l.OrDoc <> "" Then o = linhasOriginal.Select(GcHlpDb.DocKey(l.OrDoc, l.OrNum, l.OrSerie, l.OrAno, "TPDOCUM") & " AND NUMLINHA=" & l.NumeroOriginal).FirstOrDefault()
+                    If o Is Nothing Then o = linhasOriginal.Select(GcHlpDb.Eq("ARTIGO", l.Artigo)).FirstOrDefault()
                     If o IsNot Nothing Then
                         If l.OrDoc = "" Then l.OrDoc = o("TPDOCUM") : l.OrNum = o("NNUMDOC") : l.OrSerie = o("SERIE") : l.OrAno = o("ANO")
                         If l.PrecoUnitario = 0 AndAlso Not l.UseDefaultPrecoUnitario Then l.PrecoUnitario = o("PRUNIT")
