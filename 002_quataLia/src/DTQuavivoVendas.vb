@@ -391,6 +391,7 @@ Public Class DTQuavivoVendas
         Dim res As VelvovoDocComercial = New VelvovoDocComercial
         Dim resFile As Result = New Result
         Dim row As DataRow = Nothing
+        mAlterouLinhasOriginal = False
 
         Try
             row = DocToImportFindById(id)
@@ -578,6 +579,11 @@ Public Class DTQuavivoVendas
                     Dim qnt As Double = velvovoLin.QuantidadeOriginal
 
                     drLinha = dtLin.Select("ARTIGO='" & velvovoLin.Artigo & "' ")
+                    ' What the order holds of this article before this line reduces it.
+                    Dim isum As Double = 0
+                    For Each drLinEnc In drLinha
+                        isum += drLinEnc("QUANT")
+                    Next
 
                     For Each drLinEnc In drLinha
 
@@ -610,10 +616,6 @@ Public Class DTQuavivoVendas
                     ' the import. The document is then marked as failed and nothing is written
                     ' back.
                     If qnt > 0 Then
-                        Dim isum As Double = 0
-                        For Each drLinEnc In drLinha
-                            isum += drLinEnc("QUANT")
-                        Next
                         resApi.Tipo = EnumResultType.Falha
                         resApi.Mensagem = String.Format(errNoQntSuficiente, velvovoLin.Quantidade, velvovoLin.Artigo, isum, velvovoDoc.DocsOriginais(0).TipoDocumento, velvovoDoc.DocsOriginais(0).Numero, velvovoDoc.DocsOriginais(0).Serie, velvovoDoc.DocsOriginais(0).Ano)
                     End If

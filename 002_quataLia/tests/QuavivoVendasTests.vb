@@ -15,17 +15,17 @@ Public Class QuavivoVendasTests
         Return "P^^^^" & codigo & "^Artigo " & codigo & "^^^^^^UN^^9^0^^" & quant
     End Function
 
-    ''' <summary>Orders ENC/1/123/2024 (10 of A1 at ARM1, price 2.5) and ENC/1/124/2024 (2 of NOVO, an article not yet in ARTIGOS).</summary>
-    Private Function NewCompany() As String
+    ''' <summary>Orders ENC/1/123/2024 (10 of A1 at ARM1, price 2.5) and ENC/1/124/2024 (2 of NOVO, an article not yet in ARTIGOS), and any <paramref name="more"/> rows.</summary>
+    Private Function NewCompany(ParamArray more As String()) As String
         Dim folder As String = NewFolder()
-        WriteDb(folder, "EMP", "TIPOSDOC:CODIGO=ENC;TIPOTERCEIRO=2", "TIPOSDOC:CODIGO=GT;TIPOTERCEIRO=2",
+        WriteDb(folder, "EMP", {"TIPOSDOC:CODIGO=ENC;TIPOTERCEIRO=2", "TIPOSDOC:CODIGO=GT;TIPOTERCEIRO=2",
                 "CLIENTES:CODIGO=BASE;NUMERO=1;NOME=Base;DESCCOMP=0", "CLIENTES:CODIGO=C1;NUMERO=2;NOME=Cliente Um;NCONTRIB=500000001;DESCCOMP=0;REGIVA=1",
                 "ARTIGOS:CODIGO=BASE;NUMERO=1;NOME=Base;UNIDADEV=UN;TAXAIVA=23", "ARTIGOS:CODIGO=A1;NUMERO=2;NOME=Camisa;UNIDADEV=UN;TAXAIVA=23",
                 "STOCK:ARTIGO=A1;ARMAZEM=ARM1;STOCK=50", "STOCK:ARTIGO=NOVO;ARMAZEM=ARM1;STOCK=1", "CALTAVOLOCALIZACOES:LOCAL=",
                 "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=123;ANO=2024;DATA=10-01-2024;TERCEIRO=C1;PROCESSO=P123;MORADADESCARGA=Rua 123",
                 "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=123;ANO=2024;NUMLINHA=1;ARTIGO=A1;QUANT=10;QTDORIG=10;ARMAZEM=ARM1;PRUNIT=2.5",
                 "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=124;ANO=2024;DATA=11-01-2024;TERCEIRO=C1;PROCESSO=P124;MORADADESCARGA=Rua 124",
-                "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=124;ANO=2024;NUMLINHA=1;ARTIGO=NOVO;QUANT=2;QTDORIG=2;ARMAZEM=ARM1;PRUNIT=7")
+                "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=124;ANO=2024;NUMLINHA=1;ARTIGO=NOVO;QUANT=2;QTDORIG=2;ARMAZEM=ARM1;PRUNIT=7"}.Concat(more).ToArray())
         Return folder
     End Function
 
@@ -55,6 +55,38 @@ Public Class QuavivoVendasTests
         ' The order is reduced by what was sold, and marked converted once nothing is left.
         Assert.Equal({"6", "0"}, db.Tables("DOCGCLIN").Select("TPDOCUM='ENC'", "NNUMDOC").Select(Function(r) CStr(r("QUANT"))))
         Assert.Equal({"0", "-1"}, db.Tables("DOCGCCAB").Select("TPDOC='ENC'", "NNUMDOC").Select(Function(r) r("CONVERTIDO").ToString))
+    End Sub
+
+    ''' <summary>Writes <paramref name="text"/> under the first letter before <paramref name="name"/> that the provider's own listing returns after the files already there.</summary>
+    Private Sub WriteListedLast(folder As String, name As String, text As String)
+        For Each letter As Char In "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
+            Dim txt As String = Path.Combine(folder, letter & name)
+            File.WriteAllText(txt, text)
+            If FileIO.FileSystem.GetFiles(folder, FileIO.SearchOption.SearchTopLevelOnly, "*.TXT").Last() = txt Then Return
+            File.Delete(txt)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RefusedFileAfterAGoodOneNamesWhatItsOrderHeldAndLeavesItUnconverted()
+        Dim folder As String = NewCompany("STOCK:ARTIGO=SKU1;ARMAZEM=ARM1;STOCK=50", "STOCK:ARTIGO=SKU2;ARMAZEM=ARM1;STOCK=50", "STOCK:ARTIGO=NOVA9;ARMAZEM=ARM1;STOCK=50",
+                                          "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=700;ANO=2025;DATA=10-01-2025;TERCEIRO=C1",
+                                          "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=700;ANO=2025;NUMLINHA=1;ARTIGO=SKU1;QUANT=10;QTDORIG=10;ARMAZEM=ARM1;PRUNIT=5",
+                                          "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=700;ANO=2025;NUMLINHA=2;ARTIGO=SKU2;QUANT=4;QTDORIG=4;ARMAZEM=ARM1;PRUNIT=5",
+                                          "DOCGCCAB:TPDOC=ENC;SERIE=1;NNUMDOC=701;ANO=2025;DATA=11-01-2025;TERCEIRO=C1",
+                                          "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=701;ANO=2025;NUMLINHA=1;ARTIGO=NOVA9;QUANT=3;QTDORIG=3;ARMAZEM=ARM1;PRUNIT=5",
+                                          "DOCGCLIN:TPDOCUM=ENC;SERIE=1;NNUMDOC=701;ANO=2025;NUMLINHA=2;ARTIGO=SKU1;QUANT=2;QTDORIG=2;ARMAZEM=ARM1;PRUNIT=5")
+        ' The first file uses ENC/1/700 up; the second asks 5 of SKU1 where ENC/1/701 holds 2.
+        File.WriteAllText(Path.Combine(folder, "QENC010007002025.TXT"), Cliente & vbLf & "T^ENC" & vbLf & P("SKU1", "10") & vbLf & P("SKU2", "4"))
+        WriteListedLast(folder, "ENC010007012025.TXT", Cliente & vbLf & "T^ENC" & vbLf & P("NOVA9", "3") & vbLf & P("SKU1", "5"))
+
+        Dim out As String = Run(folder)
+
+        Assert.Contains("Documento: GT/1/1", out)
+        Assert.Contains("A quantidade 5 importada do artigo SKU1, é superior á quantidade 2 existente", out)
+        Dim db As DataSet = ReadDb(folder, "EMP")
+        Assert.Equal({"3", "2"}, db.Tables("DOCGCLIN").Select("TPDOCUM='ENC' AND NNUMDOC=701", "NUMLINHA").Select(Function(r) CStr(r("QUANT"))))
+        Assert.Equal({"-1", "0"}, db.Tables("DOCGCCAB").Select("TPDOC='ENC' AND NNUMDOC>=700", "NNUMDOC").Select(Function(r) r("CONVERTIDO").ToString))
     End Sub
 
     <Fact>
