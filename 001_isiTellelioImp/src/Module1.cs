@@ -79,10 +79,16 @@ namespace isiTellelioImp
                 if (Operators.CompareString(str1, "M4", false) == 0 || Operators.CompareString(str1, "M8", false) == 0 || Operators.CompareString(str1, "M822", false) == 0)
                 {
                     provider = importer.Create(Importer.CustumerProviders.Tellelio);
-                    Module1.MainImportacao(provider, iniFile);
-                    // Reached only when MainImportacao returns normally. An exception skips the
-                    // dispose and goes to the catch below.
-                    importer.Dispose(ref provider);
+                    // The provider is let go even when MainImportacao throws; the exception then
+                    // goes to the catch below.
+                    try
+                    {
+                        Module1.MainImportacao(provider, iniFile);
+                    }
+                    finally
+                    {
+                        importer.Dispose(ref provider);
+                    }
                 }
                 else
                     Module1.Log("isiImporter.txt", "Configuração inválida. Módulo(s) desconhecido(s) ou inválido(s). <" + s + ">");
@@ -172,82 +178,88 @@ namespace isiTellelioImp
             }
             // Outside the checked block. When connections fail, no documents are read, but the
             // close and end log lines still run.
-            if (result.Tipo != Result.EnumResultType.resultOK)
+            try
             {
-                Module1.Log(str2, "Importação gerou erro ao estabelecer ligações. " + result.Mensagem);
-            }
-            else
-            {
-                dataTable = dtpEncMt.DocumentosParaImportar;
-                Module1.Log(str2, "Importação de " + Conversions.ToString(dataTable.Rows.Count) + " documentos.");
-                IEnumerator iterator = null;
-                try
+                if (result.Tipo != Result.EnumResultType.resultOK)
                 {
-                    iterator = dataTable.Rows.GetEnumerator();
-                    DataRow row;
-
-                    while (iterator.MoveNext())
+                    Module1.Log(str2, "Importação gerou erro ao estabelecer ligações. " + result.Mensagem);
+                }
+                else
+                {
+                    dataTable = dtpEncMt.DocumentosParaImportar;
+                    Module1.Log(str2, "Importação de " + Conversions.ToString(dataTable.Rows.Count) + " documentos.");
+                    IEnumerator iterator = null;
+                    try
                     {
-                        row = (DataRow)iterator.Current;
-                        // Logs the row Id as the position "x/total". This assumes Id is a running
-                        // number and not a key.
-                        Module1.Log(str2, "Inicio Importação de " + ((object)row["Id"]).ToString() + "/" + Conversions.ToString(dataTable.Rows.Count) + ". Documento origem " + ((object)row["DocOrTipo"]).ToString() + "/" + ((object)row["DocOrSerie"]).ToString() + "/" + ((object)row["DocOrNumero"]).ToString());
-                        // Marks the document as in processing before it is loaded. If this fails,
-                        // the row is only logged and the loop moves on to the next document.
-                        result = dtpEncMt.DocumentoEmProcessamento(((object)row["Id"]).ToString());
-                        if (result.Tipo == Result.EnumResultType.resultOK)
+                        iterator = dataTable.Rows.GetEnumerator();
+                        DataRow row;
+
+                        while (iterator.MoveNext())
                         {
-                            VelvovoDocComercial isiDocComercial = dtpEncMt.DocumentoParaImportar(((object)row["Id"]).ToString());
-                            // Each stage runs only while Res is still OK, so the first failing
-                            // stage stops the later ones. Its message is the one logged below.
-                            if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
-                                dtpEncMt.DocumentoPreProcessar(isiDocComercial);
-                            if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
-                                dtpEncMt.DocumentoImportar(isiDocComercial);
-                            if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
-                                dtpEncMt.DocumentoPosProcessar(isiDocComercial);
-                            // Marks the document as processed only after load, pre-processing,
-                            // import and post-processing have all succeeded.
-                            if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
+                            row = (DataRow)iterator.Current;
+                            // Logs the row Id as the position "x/total". This assumes Id is a running
+                            // number and not a key.
+                            Module1.Log(str2, "Inicio Importação de " + ((object)row["Id"]).ToString() + "/" + Conversions.ToString(dataTable.Rows.Count) + ". Documento origem " + ((object)row["DocOrTipo"]).ToString() + "/" + ((object)row["DocOrSerie"]).ToString() + "/" + ((object)row["DocOrNumero"]).ToString());
+                            // Marks the document as in processing before it is loaded. If this fails,
+                            // the row is only logged and the loop moves on to the next document.
+                            result = dtpEncMt.DocumentoEmProcessamento(((object)row["Id"]).ToString());
+                            if (result.Tipo == Result.EnumResultType.resultOK)
                             {
-                                dtpEncMt.DocumentoProcessado(((object)row["Id"]).ToString());
-                                Module1.Log(str2, "Importação gerou documento: " + isiDocComercial.Header.TipoDocumento + "/" + Conversions.ToString(isiDocComercial.Header.Serie) + "/" + Conversions.ToString(isiDocComercial.Header.NossoNoDocumento));
-                                if (isiDocComercial.DocsCriados.Count > 0)
+                                VelvovoDocComercial isiDocComercial = dtpEncMt.DocumentoParaImportar(((object)row["Id"]).ToString());
+                                // Each stage runs only while Res is still OK, so the first failing
+                                // stage stops the later ones. Its message is the one logged below.
+                                if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
+                                    dtpEncMt.DocumentoPreProcessar(isiDocComercial);
+                                if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
+                                    dtpEncMt.DocumentoImportar(isiDocComercial);
+                                if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
+                                    dtpEncMt.DocumentoPosProcessar(isiDocComercial);
+                                // Marks the document as processed only after load, pre-processing,
+                                // import and post-processing have all succeeded.
+                                if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
                                 {
-                                    foreach (VelvovoDocComKey isiDocComKey in isiDocComercial.DocsCriados)
-                                        Module1.Log(str2, "Importação gerou sub-documento: " + isiDocComKey.TipoDocumento + "/" + Conversions.ToString(isiDocComKey.Serie) + "/" + Conversions.ToString(isiDocComKey.Numero));
+                                    dtpEncMt.DocumentoProcessado(((object)row["Id"]).ToString());
+                                    Module1.Log(str2, "Importação gerou documento: " + isiDocComercial.Header.TipoDocumento + "/" + Conversions.ToString(isiDocComercial.Header.Serie) + "/" + Conversions.ToString(isiDocComercial.Header.NossoNoDocumento));
+                                    if (isiDocComercial.DocsCriados.Count > 0)
+                                    {
+                                        foreach (VelvovoDocComKey isiDocComKey in isiDocComercial.DocsCriados)
+                                            Module1.Log(str2, "Importação gerou sub-documento: " + isiDocComKey.TipoDocumento + "/" + Conversions.ToString(isiDocComKey.Serie) + "/" + Conversions.ToString(isiDocComKey.Numero));
+                                    }
+                                }
+                                else
+                                {
+                                    Module1.Log(str2, "Importação gerou erro: " + isiDocComercial.Res.Mensagem);
+                                    // Cancels any document that failed at any stage. This is done even
+                                    // when the failure came from the initial load, so the
+                                    // in-processing mark set above is undone. A failed cancel is
+                                    // logged, and the loop continues.
+                                    result = dtpEncMt.DocumentoCancelarProcessamento(isiDocComercial);
+                                    if (result.Tipo == Result.EnumResultType.resultOK)
+                                        Module1.Log(str2, "Cancelamento de Importação terminou com exito.");
+                                    else
+                                        Module1.Log(str2, "Cancelamento de Importação terminou com o erro:" + result.Mensagem);
                                 }
                             }
                             else
                             {
-                                Module1.Log(str2, "Importação gerou erro: " + isiDocComercial.Res.Mensagem);
-                                // Cancels any document that failed at any stage. This is done even
-                                // when the failure came from the initial load, so the
-                                // in-processing mark set above is undone. A failed cancel is
-                                // logged, and the loop continues.
-                                result = dtpEncMt.DocumentoCancelarProcessamento(isiDocComercial);
-                                if (result.Tipo == Result.EnumResultType.resultOK)
-                                    Module1.Log(str2, "Cancelamento de Importação terminou com exito.");
-                                else
-                                    Module1.Log(str2, "Cancelamento de Importação terminou com o erro:" + result.Mensagem);
+                                Module1.Log(str2, "Importação gerou erro: " + result.Mensagem);
                             }
+                            Module1.Log(str2, "Fim Importação de " + ((object)row["Id"]).ToString());
                         }
-                        else
-                        {
-                            Module1.Log(str2, "Importação gerou erro: " + result.Mensagem);
-                        }
-                        Module1.Log(str2, "Fim Importação de " + ((object)row["Id"]).ToString());
+                    }
+                    finally
+                    {
+                        if (iterator is IDisposable)
+                            (iterator as IDisposable).Dispose();
                     }
                 }
-                finally
-                {
-                    if (iterator is IDisposable)
-                        (iterator as IDisposable).Dispose();
-                }
             }
-            // Connections are closed on both paths, after a failed open as well as after the loop.
-            // An exception thrown inside the loop skips this and is caught by Execute instead.
-            result = dtpEncMt.ConnectionsClose();
+            finally
+            {
+                // Connections are closed on both paths, after a failed open as well as after the
+                // loop, and also when the loop throws; Execute then catches the exception.
+                result = dtpEncMt.ConnectionsClose();
+            }
             Module1.Log(str2, "Fim");
             Module1.Log(str2, "");
         }
