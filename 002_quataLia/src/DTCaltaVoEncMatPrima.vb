@@ -10,7 +10,7 @@ Public Class DTCaltavoEncMatPrima
     Const errCodBarrasSemArtigo As String = "Código de Barras < {0} > sem artigo associado. Na linha {1} do ficheiro de Contagens"
     Const errLocalNaoExiste As String = "O Local < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
     Const errLocalDestinoNaoExiste As String = "O Local Destino < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
-    Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, não é um composto."
+    Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, é um composto."
     Const errDocIdInvalido As String = "Não existe documento com o Identificador < {0} >."
     Const errDocOrigId As String = "Surgiram problemas ao extrair identificação do documento original."
     Const errNoValidLines As String = "Ficheiro de leituras < {0} > sem linhas válidas."
@@ -977,8 +977,8 @@ Public Class DTCaltavoEncMatPrima
                     If drows.Count = 0 Then
                         CustFile_ValidaLinhas.Tipo = velvovoKernel2022.Result.EnumResultType.Err
                         CustFile_ValidaLinhas.Mensagem &= IIf(CustFile_ValidaLinhas.Mensagem.Length = 0,
-                                                              String.Format(errLocalNaoExiste, ln.CaltaVoLocalDest, ln.LinhaDeContagem),
-                                                              vbNewLine + String.Format(errLocalNaoExiste, ln.CaltaVoLocalDest, ln.LinhaDeContagem)
+                                                              String.Format(errLocalDestinoNaoExiste, ln.CaltaVoLocalDest, ln.LinhaDeContagem),
+                                                              vbNewLine + String.Format(errLocalDestinoNaoExiste, ln.CaltaVoLocalDest, ln.LinhaDeContagem)
                                                               )
                     End If
                 End If

@@ -1189,9 +1189,9 @@ Public Class DTDraroFen
             ' empty entries removes the trailing separator.
             linhas = text.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
 
-            ' Text is written only when there are at least two entries. A single property produces
-            ' just the trailing blank line, and an empty text produces only that blank line.
-            If linhas.Length > 1 Then
+            ' Text is written when there is at least one entry, after a blank line. An empty text
+            ' produces only the trailing blank line.
+            If linhas.Length > 0 Then
                 CustFile_LinhaEmBranco(lnContagem, d)
                 For i As Integer = 0 To linhas.Length - 1  'Loop em cada Linha de Texto
                     lnContagem += 1

@@ -360,6 +360,8 @@ Public Class DTEmpty
     End Function
 
     Public Sub SysLog(texto As String, tipo As Logger.LogEntryType) Implements IDataProvider.SysLog
+        ' No ConnectionsOpen here creates the logger, so the first call does.
+        If IsNothing(mSysLog) Then mSysLog = New Logger(velvovoGcoConnector2022.GcHlpDb.DbSysBuildConnectionString(), "Empty", "Sistema")
         mSysLog.WriteEntry(texto, tipo, True)
     End Sub
 End Class

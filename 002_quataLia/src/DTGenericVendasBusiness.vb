@@ -514,9 +514,8 @@ Public Class DTGenericVendasBusiness
                 End If
             End If
 
-            ' The comparison is exact, so a lowercase "s" skips the stock check here, although
-            ' DocComercialBuildHeader uppercases the value.
-            If Idoc.Header.TipoMovimento = "S" Then 'Só controlamos quando é saída de stock
+            ' Uppercased, as DocComercialBuildHeader does, so a lowercase "s" is checked too.
+            If UCase(Idoc.Header.TipoMovimento) = "S" Then 'Só controlamos quando é saída de stock
                 Dim Aux As String = String.Empty
                 For Each l As VelvovoDocComLine In Idoc.Lines
                     ' Controlo de existencias
@@ -680,6 +679,8 @@ Public Class DTGenericVendasBusiness
                     drCpLivDestino.Item("ANO") = velvovoDoc.Header.Ano
 
                     Res = GcHlpDb.DocGcCabCpLivresAdd(drCpLivDestino)
+                    velvovoDoc.Res.Tipo = Res.Tipo
+                    velvovoDoc.Res.Mensagem = Res.Mensagem
                 End If
             End If
             ' Reached only when the copy did not throw, so the per-document structures are
@@ -712,20 +713,24 @@ Public Class DTGenericVendasBusiness
                     Lres = mDocCom.Delete(.TipoDocumento, .NossoNoDocumento, .Serie, .Ano)
                 End With
             End If
-            ' Free fields are deleted only when the original had any to copy, matching the
-            ' condition in DocumentoPosProcessar.
-            If Not IsNothing(mDocOriginalCpLiv) Then
-                If mDocOriginalCpLiv.Rows.Count > 0 Then
-                    Lres = GcHlpDb.DocGcCabCpLivresDel(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano)
+            ' A failed delete is returned as it is, and the reading stays EmProcessamento, so the
+            ' document left behind is not imported a second time.
+            If Lres.Tipo = Result.EnumResultType.Ok Then
+                ' Free fields are deleted only when the original had any to copy, matching the
+                ' condition in DocumentoPosProcessar.
+                If Not IsNothing(mDocOriginalCpLiv) Then
+                    If mDocOriginalCpLiv.Rows.Count > 0 Then
+                        Lres = GcHlpDb.DocGcCabCpLivresDel(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano)
+                    End If
                 End If
-            End If
-            Drw = DocToImportFindById(velvovoDoc.Header.ExternalId)
-            If Not IsNothing(Drw) Then
-                ' Returns the reading to AguardaImportacao instead of leaving it EmProcessamento.
-                Lres = GcHlpDb.GenericBusinessLeiturasEstadoSet(Drw("Terminal"), Drw("Datasync"), GcHlpDb.EstadoLeitura.AguardaImportacao)
-            Else
-                Lres.Tipo = Result.EnumResultType.Error
-                Lres.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)
+                Drw = DocToImportFindById(velvovoDoc.Header.ExternalId)
+                If Not IsNothing(Drw) Then
+                    ' Returns the reading to AguardaImportacao instead of leaving it EmProcessamento.
+                    Lres = GcHlpDb.GenericBusinessLeiturasEstadoSet(Drw("Terminal"), Drw("Datasync"), GcHlpDb.EstadoLeitura.AguardaImportacao)
+                Else
+                    Lres.Tipo = Result.EnumResultType.Error
+                    Lres.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)
+                End If
             End If
             LibertarEstruturasEntreDocumentos()
         Catch ex As Exception
@@ -850,9 +855,9 @@ Public Class DTGenericVendasBusiness
                             .Vendedor = mDocOriginal.Cab.Vendedor
                             .NumeroContribuinte = mDocOriginal.Cab.NumeroContribuinte
                             ' An empty load date is replaced by now plus 30 minutes. At 23:45 the
-                            ' time becomes 00:15 while the date stays on the current day.
+                            ' time becomes 00:15 and the date the next day.
                             If mDocOriginal.Cab.DataCarga = "" Then
-                                .DataCarga = DateTime.Now.ToString("dd-MM-yyyy")
+                                .DataCarga = DateAdd("n", 30, Now).ToString("dd-MM-yyyy")
                                 .HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
                             Else
                                 .DataCarga = mDocOriginal.Cab.DataCarga

@@ -8,7 +8,7 @@ Public Class DTMeldenoControl
     Const errCodBarrasSemArtigo As String = "Código de Barras < {0] > sem artigo associado. Na linha {1} do ficheiro de Contagens"
     Const errLocalNaoExiste As String = "O Local < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
     Const errLocalDestinoNaoExiste As String = "O Local Destino < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
-    Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, não é um composto."
+    Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, é um composto."
     Const errDocIdInvalido As String = "Não existe documento com o Identificador < {0} >."
     Const errDocOrigId As String = "Surgiram problemas ao extrair identificação do documento original."
     Const errNoValidLines As String = "Ficheiro de leituras < {0} > sem linhas válidas."
@@ -196,12 +196,13 @@ Public Class DTMeldenoControl
                     ' read from it.
                     mXlsToImport = xView.ToTable
 
-                    ' One entry is added per spreadsheet row, so a document with several rows
-                    ' appears several times. Each of those IDs loads all rows of that supplier and
-                    ' number.
+                    ' One entry is added per supplier and number, so a document with several rows
+                    ' appears once. Its ID loads all rows of that supplier and number.
                     For Each ln As DataRow In mXlsToImport.Rows
+                        If mDocToImport.AsEnumerable.Any(Function(r) r("DocOrNumero") = ln("No# Docum#").ToString AndAlso r("Terceiro") = ln("Fornecedor").ToString) Then Continue For
                         Dim newln As DataRow = mDocToImport.NewRow
                         newln("ID") = lID
+                        newln("FileName") = mDataSource
                         newln("DocOrNumero") = ln("No# Docum#").ToString
                         newln("Terceiro") = ln("Fornecedor").ToString
                         lID = lID + 1
@@ -211,11 +212,11 @@ Public Class DTMeldenoControl
                 End If
 
             Catch ex As Exception
-
+                SysLog(ex.Message, Logger.LogEntryType.Error)
             End Try
 
-            ' Any read or sort failure is swallowed, and the list is returned as built so far,
-            ' possibly empty.
+            ' Any read or sort failure goes to the system log, and the list is returned as built
+            ' so far, possibly empty.
             Return mDocToImport
 
         End Get

@@ -598,7 +598,8 @@ Public Class DTMeldenoSaft
 
             Catch ex As Exception
                 ' Any failure, including XML that will not load, yields an empty list, and the
-                ' error text is not passed on.
+                ' error text goes to the system log.
+                SysLog(ex.Message, Logger.LogEntryType.Error)
                 mDocToImport = BuildDocumentsList()
             End Try
 
@@ -1707,9 +1708,9 @@ Public Class DTMeldenoSaft
             'Escolher, a partir das regras de equivalência de documentos, qual o documento destino, consoante
             'o valor existente no documento de origem, no parâmetro do valor booleano para saber se é devolução.
             dh.DataCarga = dh.Data
-            ' The loading time is now plus 30 minutes. "hh" is a 12-hour clock with no AM/PM
-            ' marker, so at 13:45 this yields "02:15".
-            dh.HoraCarga = Format(DateAdd("n", 30, Now), "hh:mm")
+            ' The loading time is now plus 30 minutes, on the 24-hour clock: at 13:45 this
+            ' yields "14:15".
+            dh.HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
             dh.TipoPreco = 6                'LIVRE (não é obrigatório preencher por hora é obrigatório preencher...
             dh.Moeda = "EUR"                'poderá vir valor para tratar
             dh.IVAIncluido = 0              '
@@ -1849,10 +1850,10 @@ Public Class DTMeldenoSaft
 
                                                 Case "TaxPercentage"
                                                     ' TaxPercentage is already a percentage, for example
-                                                    ' 23, and is stored as it is, unlike the rate * 100
+                                                    ' 23.00, and is stored as it is, unlike the rate * 100
                                                     ' in CustFile_GetLines. It stays 0 when it cannot be
                                                     ' parsed.
-                                                    Double.TryParse(TaxChild.InnerText, pTaxaIva)
+                                                    Double.TryParse(TaxChild.InnerText.Replace(".", ","), pTaxaIva)
                                             End Select
                                         Next
                                     Case "SettlementAmount"
@@ -1863,12 +1864,12 @@ Public Class DTMeldenoSaft
                             'deve ser agrupado no artigo de "GASOLEO"
                             If Left(pCodArtigo, 1) = "@" Then
 
-                                ' Takes the first grouping entry that starts with the line's code,
-                                ' then removes "code," from it to leave the target article. With
-                                ' mExtraParam07 "@G1,GASOLEO;@G2,GASOLEO" and code "@G1", the line
-                                ' gets article "GASOLEO". An entry without a comma stays equal to
-                                ' the code, so the code is kept.
-                                Dim agrupa As String = Array.Find(arrAgrupaArts, Function(x) x.StartsWith(pCodArtigo))
+                                ' Takes the first grouping entry that starts with the line's code
+                                ' and a comma, then removes "code," from it to leave the target
+                                ' article. With mExtraParam07 "@G1,GASOLEO;@G2,GASOLEO" and code
+                                ' "@G1", the line gets article "GASOLEO". Without such an entry the
+                                ' code is kept.
+                                Dim agrupa As String = Array.Find(arrAgrupaArts, Function(x) x.StartsWith(pCodArtigo & ","))
                                 If Not IsNothing(agrupa) Then
                                     If agrupa.Length > 0 Then
                                         agrupa = agrupa.Replace(pCodArtigo & ",", "")

@@ -14,7 +14,7 @@ Public Class DTPelletraInventario
     Private Const errCodBarrasSemArtigo As String = "Código de Barras < {0] > sem artigo associado. Na linha {1} do ficheiro de Contagens"
     Private Const errLocalNaoExiste As String = "O Local < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
     Private Const errLocalDestinoNaoExiste As String = "O Local Destino < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
-    Private Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, não é um composto."
+    Private Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, é um composto."
     Private Const errDocIdInvalido As String = "Não existe documento com o Identificador < {0} >."
     Private Const errDocOrigId As String = "Surgiram problemas ao extrair identificação do documento original."
     Private Const errNoValidLines As String = "Ficheiro de leituras < {0} > sem linhas válidas."
@@ -673,52 +673,46 @@ Public Class DTPelletraInventario
             For Each rwl As DataRow In dtlns.Rows
                 ' Vê se existe mais do que um preço por código de artigo - Existe mais do que uma LM
                 Dim foundRows() As DataRow
-                ' This filter names the column Codigo Artigo directly, so rows are found only
-                ' when ExtraParam01 names that same column. Otherwise each code finds no row
-                ' and adds no line. Apostrophes are doubled so a code containing one keeps the
-                ' filter expression valid.
-                foundRows = dtfile.Select("[Codigo Artigo]='" & rwl(mExtraParam01).ToString.Replace("'", "''") & "' ")
-                ' When an item has several rows, the first row only supplies the price and is
-                ' not added as a line itself. Every later row becomes a line at that first
-                ' price, with its own warehouse, quantity and lots. Example: three rows priced
-                ' 5, 6 and 7 give two lines, both at 5, with the quantities of rows two and
-                ' three.
+                ' The filter names the code column that ExtraParam01 names. Apostrophes are
+                ' doubled so a code containing one keeps the filter expression valid.
+                foundRows = dtfile.Select("[" & mExtraParam01 & "]='" & rwl(mExtraParam01).ToString.Replace("'", "''") & "' ")
+                ' When an item has several rows, the first row supplies the price. Every row
+                ' becomes a line at that first price, with its own warehouse, quantity and lots.
+                ' Example: three rows priced 5, 6 and 7 give three lines, all at 5.
                 If foundRows.Length > 1 Then
                     Dim rw As DataRow
                     ' A lista tem mais que um registo, parte do princípio que todos tem o mesmo preço de venda, menos um
                     For ii As Integer = 0 To foundRows.Length - 1
                         ' Entramos com o primeiro PV de todos, porque o c1 pode não estar preenchido.
+                        rw = foundRows(ii)
                         If ii = 0 Then
-                            rw = foundRows(ii)
                             ' cria o preço de venda
                             Double.TryParse(rw(mExtraParam03).ToString, pr)
-                        Else
-                            rw = foundRows(ii)
-                            ' Adiciona uma nova inha de artigo com o mesmo código e diferente preço de venda
-                            lin = New VelvovoDocComLine()
-                            With lin
-                                .Artigo = rw(mExtraParam01).ToString
-                                .Armazem = rw(mExtraParam04).ToString
-                                .Estado = 1
-                                .UseDefaultDescricao = True
-                                .PrecoUnitario = pr
-                                .UseDefaultPrecoUnitario = False
-                                .UseDefaultTaxaIva = True
-                                .UseDefaultUnidade = True
-                                .TipoDeLinha = EnumHlpVelvovoGco.TipoLinha.Artigo
-                                ' The property is passed ByRef, so VB copies the parsed value
-                                ' back into it. A quantity that does not parse becomes 0.
-                                Double.TryParse(rw(mExtraParam02).ToString, .Quantidade)
-                                .UseDefaultDesconto = False
-                                .TaxaDesconto = 0
-                                .NossoLote = rw(mExtraParam05).ToString
-                                .VossoLote = rw(mExtraParam06).ToString
-                                ' Expiry is formatted yyyy-MM-dd in this branch; the
-                                ' single-row branch below passes the cell text as it is.
-                                .DataValidadeLote = Format(rw(mExtraParam07), "yyyy-MM-dd")
-                            End With
-                            Lns.Add(lin)
                         End If
+                        ' Adiciona uma nova inha de artigo com o mesmo código e diferente preço de venda
+                        lin = New VelvovoDocComLine()
+                        With lin
+                            .Artigo = rw(mExtraParam01).ToString
+                            .Armazem = rw(mExtraParam04).ToString
+                            .Estado = 1
+                            .UseDefaultDescricao = True
+                            .PrecoUnitario = pr
+                            .UseDefaultPrecoUnitario = False
+                            .UseDefaultTaxaIva = True
+                            .UseDefaultUnidade = True
+                            .TipoDeLinha = EnumHlpVelvovoGco.TipoLinha.Artigo
+                            ' The property is passed ByRef, so VB copies the parsed value
+                            ' back into it. A quantity that does not parse becomes 0.
+                            Double.TryParse(rw(mExtraParam02).ToString, .Quantidade)
+                            .UseDefaultDesconto = False
+                            .TaxaDesconto = 0
+                            .NossoLote = rw(mExtraParam05).ToString
+                            .VossoLote = rw(mExtraParam06).ToString
+                            ' Expiry is formatted yyyy-MM-dd in this branch; the
+                            ' single-row branch below passes the cell text as it is.
+                            .DataValidadeLote = Format(rw(mExtraParam07), "yyyy-MM-dd")
+                        End With
+                        Lns.Add(lin)
                     Next
                 ElseIf foundRows.Length = 1 Then
                     dr = foundRows(0)
@@ -778,7 +772,7 @@ Public Class DTPelletraInventario
                     foundRows = dt.Select("LOCAL='" & lin.CaltaVoLocalDest & "' ")
                     If foundRows.Count = 0 Then
                         Res.Tipo = Result.EnumResultType.Erro
-                        Res.Mensagem &= IIf(Res.Mensagem.Length = 0, String.Format(errLocalNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem), vbNewLine & String.Format(errLocalNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem))
+                        Res.Mensagem &= IIf(Res.Mensagem.Length = 0, String.Format(errLocalDestinoNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem), vbNewLine & String.Format(errLocalDestinoNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem))
                     End If
                 End If
                 ' An item that has a composition is reported as an error.

@@ -11,7 +11,7 @@ Public Class DTQuavivoVendas
     Private Const errCodBarrasSemArtigo As String = "Código de Barras < {0] > sem artigo associado. Na linha {1} do ficheiro de Contagens"
     Private Const errLocalNaoExiste As String = "O Local < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
     Private Const errLocalDestinoNaoExiste As String = "O Local Destino < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
-    Private Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, não é um composto."
+    Private Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, é um composto."
     Private Const errDocIdInvalido As String = "Não existe documento com o Identificador < {0} >."
     Private Const errDocOrigId As String = "Surgiram problemas ao extrair identificação do documento original."
     Private Const errNoValidLines As String = "Ficheiro de leituras < {0} > sem linhas válidas."
@@ -766,13 +766,14 @@ Public Class DTQuavivoVendas
                 linhas = CustFile_GetLinesTipo(vMyCfg, "A", 1)
                 cliField = linhas(0).Split("^")
                 res = CustFile_ClienteExists(cliField(9), cliField(14))
-                ' Both Cliente_Not_Exists outcomes of CustFile_ClienteExists lead to a creation
-                ' attempt: an unknown customer, and a code/tax-number pair that differs from the
-                ' database.
+                ' An unknown customer leads to a creation attempt. A code/tax-number pair that
+                ' differs from the database is a failure, and no customer is created.
                 If res.Tipo = EnumResultType.Cliente_Not_Exists Then
                     ' Cliente deve ser criado
                     res = CustFile_CriarCliente(cliField)
                 End If
+                ' A customer refused or not created ends the reading with its own message.
+                If res.Tipo <> EnumResultType.Sucesso Then Return res
 
                 ' Para a leitura de ficheiros internos
                 Dim finalfields() As String = {}
@@ -1036,7 +1037,7 @@ Public Class DTQuavivoVendas
                 If dr("CODIGO").ToString = codigo.ToUpper.Trim And dr("NCONTRIB").ToString = nif.ToUpper.Trim Then
                     ' Par código nif Ok
                 Else
-                    res.Tipo = EnumResultType.Cliente_Not_Exists
+                    res.Tipo = EnumResultType.Falha
                     res.Mensagem = "O par (Codigo,NºContribuinte) do ficheiro (" & codigo & "," & nif & ") não coincidem com os da base dados (" & dr("CODIGO").ToString & "," & dr("NCONTRIB").ToString & ")" & vbNewLine
                     res.Mensagem &= "Cliente não vai ser criado."
                     ' Deveria sair mais tarde, para depois esperar que seja corrigido.
@@ -1061,10 +1062,10 @@ Public Class DTQuavivoVendas
 
         Try
             ' Verificar se existe o contadro terminado
-            dd = GcHlpDb.ClientesGenericQuery("CODIGO='" & Replace(mExtraParam02, "'", "''") & "'", "", GcHlpDb.Atributos.Nenhum)
+            dd = GcHlpDb.ClientesGenericQuery("CODIGO='" & Replace(mExtraParam01, "'", "''") & "'", "", GcHlpDb.Atributos.Nenhum)
             If dd.Rows.Count = 0 Then
                 res.Tipo = EnumResultType.Falha
-                res.Mensagem = "CustFile_CriarCliente Erro: Não foi possivel criar o Cliente <" & cli(9) & ">. Não existe o Cliente Base <" & mExtraParam02 & ">."
+                res.Mensagem = "CustFile_CriarCliente Erro: Não foi possivel criar o Cliente <" & cli(9) & ">. Não existe o Cliente Base <" & mExtraParam01 & ">."
             Else
                 Dim dr As DataRow = dd.Rows(0)
 
@@ -1258,7 +1259,7 @@ Public Class DTQuavivoVendas
                     filas = dtLocais.Select("LOCAL='" & l.CaltaVoLocalDest & "' ")
                     If filas.Count = 0 Then
                         res.Tipo = EnumResultType.Falha
-                        res.Mensagem &= IIf(res.Mensagem.Length = 0, String.Format(errLocalNaoExiste, l.CaltaVoLocalDest, l.LinhaDeContagem), vbNewLine & String.Format(errLocalNaoExiste, l.CaltaVoLocalDest, l.LinhaDeContagem))
+                        res.Mensagem &= IIf(res.Mensagem.Length = 0, String.Format(errLocalDestinoNaoExiste, l.CaltaVoLocalDest, l.LinhaDeContagem), vbNewLine & String.Format(errLocalDestinoNaoExiste, l.CaltaVoLocalDest, l.LinhaDeContagem))
                     End If
                 End If
 

@@ -9,7 +9,7 @@ Public Class DTRondaEncFromPrimavera
     Const errCodBarrasSemArtigo As String = "Código de Barras < {0] > sem artigo associado. Na linha {1} do ficheiro de Contagens"
     Const errLocalNaoExiste As String = "O Local < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
     Const errLocalDestinoNaoExiste As String = "O Local Destino < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
-    Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, não é um composto."
+    Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, é um composto."
     Const errDocIdInvalido As String = "Não existe documento com o Identificador < {0} >."
     Const errDocOrigId As String = "Surgiram problemas ao extrair identificação do documento original."
     Const errNoValidLines As String = "Ficheiro de leituras < {0} > sem linhas válidas."
@@ -236,9 +236,10 @@ Public Class DTRondaEncFromPrimavera
                     Next
                 End If
             Catch ex As Exception
+                SysLog(ex.Message, Logger.LogEntryType.Error)
             End Try
-            ' If reading the file fails, the exception is dropped and the list is returned empty
-            ' or with the rows added so far.
+            ' If reading the file fails, the exception goes to the system log and the list is
+            ' returned empty or with the rows added so far.
             Return mDocToImport
         End Get
     End Property
@@ -748,7 +749,7 @@ Public Class DTRondaEncFromPrimavera
                         .TipoDocumento = DocPar.Destino.TipoDocumento
                         .Serie = DocPar.Destino.Serie
                         .Sector = DocPar.Destino.Sector
-                        .Finaliza = False
+                        .Finaliza = DocPar.Destino.Finaliza
                     End If
 
 
@@ -897,7 +898,7 @@ Public Class DTRondaEncFromPrimavera
                     rowsHlp = DtableLocais.Select("LOCAL='" & isiln.CaltaVoLocalDest & "' ")
                     If rowsHlp.Count = 0 Then
                         ris.Tipo = Result.EnumResultType.Erro
-                        ris.Mensagem &= IIf(ris.Mensagem.Length = 0, String.Format(errLocalNaoExiste, isiln.CaltaVoLocalDest, isiln.LinhaDeContagem), vbCrLf & String.Format(errLocalNaoExiste, isiln.CaltaVoLocalDest, isiln.LinhaDeContagem))
+                        ris.Mensagem &= IIf(ris.Mensagem.Length = 0, String.Format(errLocalDestinoNaoExiste, isiln.CaltaVoLocalDest, isiln.LinhaDeContagem), vbCrLf & String.Format(errLocalDestinoNaoExiste, isiln.CaltaVoLocalDest, isiln.LinhaDeContagem))
                     End If
                 End If
 

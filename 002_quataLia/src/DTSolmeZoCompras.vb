@@ -13,7 +13,7 @@ Public Class DTSolmeZoCompras
     Private Const errCodBarrasSemArtigo As String = "Código de Barras < {0] > sem artigo associado. Na linha {1} do ficheiro de Contagens"
     Private Const errLocalNaoExiste As String = "O Local < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
     Private Const errLocalDestinoNaoExiste As String = "O Local Destino < {0} > indicado na linha {1} do ficheiro de Contagens, não existe."
-    Private Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, não é um composto."
+    Private Const errNaoComposto As String = "O artigo < {0} > indicado na linha {1} do ficheiro de Contagens, é um composto."
     Private Const errDocIdInvalido As String = "Não existe documento com o Identificador < {0} >."
     Private Const errDocOrigId As String = "Surgiram problemas ao extrair identificação do documento original."
     Private Const errNoValidLines As String = "Ficheiro de leituras < {0} > sem linhas válidas."
@@ -619,13 +619,12 @@ Public Class DTSolmeZoCompras
                     .Origem = BaseXGCOApi.NextOrigemDocumento.RemoteUI
                 End With
 
-                ' This loop also covers the leading description line. Setting UseDefaultDesconto
-                ' to False here overrides the True set in CustFile_GetLines when no discount
-                ' column is configured. Those lines are then sent with TaxaDesconto 0 rather than
-                ' the default discount.
+                ' This loop also covers the leading description line. UseDefaultDesconto is
+                ' cleared only when a discount column is configured, so without one the lines
+                ' keep the default discount that CustFile_GetLines asked for.
                 For Each line In velvovoDoc.Lines
                     line.TipoDeLinha = 1
-                    line.UseDefaultDesconto = False
+                    If mExtraParam05 <> "" Then line.UseDefaultDesconto = False
                     line.UseDefaultPrecoUnitario = False
                     line.UseDefaultTaxaIva = True
                     line.UseDefaultUnidade = True
@@ -922,10 +921,14 @@ Public Class DTSolmeZoCompras
                             Dim dprStr As String = GcHlpDb.NotNull((dri(mExtraParam04).ToString), "")
                             ' Dots are turned into commas before parsing with the current culture,
                             ' so "12.50" and "12,50" read alike under a comma-decimal culture. A
-                            ' value that still fails to parse, such as "1.234,50", becomes price 0
-                            ' without any error.
+                            ' value that still fails to parse, such as "1.234,50", is reported with
+                            ' its row; a blank cell is price 0.
                             dprStr = dprStr.Replace(".", ",")
-                            Double.TryParse(dprStr, dpr)
+                            If Not Double.TryParse(dprStr, dpr) AndAlso dprStr.Trim <> "" Then
+                                erroStr = "Preço <" + dri(mExtraParam04).ToString + "> inválido. Na linha <" + counter.ToString + "> do ficheiro a importar."
+                                res.Tipo = Result.EnumResultType.error
+                                res.Mensagem = IIf(res.Mensagem.Length = 0, erroStr, res.Mensagem + vbCrLf + erroStr)
+                            End If
                             .PrecoUnitario = dpr
                         End If
                         .UseDefaultPrecoUnitario = False
@@ -1018,7 +1021,7 @@ Public Class DTSolmeZoCompras
                     drra = dtlocais.Select("LOCAL='" + lin.CaltaVoLocalDest + "' ")
                     If drra.Count = 0 Then
                         res.Tipo = Result.EnumResultType.error
-                        res.Mensagem = res.Mensagem & IIf(res.Mensagem.Length = 0, String.Format(errLocalNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem), vbCrLf & String.Format(errLocalNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem))
+                        res.Mensagem = res.Mensagem & IIf(res.Mensagem.Length = 0, String.Format(errLocalDestinoNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem), vbCrLf & String.Format(errLocalDestinoNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem))
                     End If
                 End If
 

@@ -651,6 +651,8 @@ Public Class DTVelvovoMobileBusiness
                     dr("NDOC") = velvovoDoc.Header.NossoNoDocumento
                     dr("ANO") = velvovoDoc.Header.Ano
                     result = GcHlpDb.DocGcCabCpLivresAdd(dr)
+                    velvovoDoc.Res.Tipo = result.Tipo
+                    velvovoDoc.Res.Mensagem = result.Mensagem
 
                 End If
             End If
@@ -676,23 +678,27 @@ Public Class DTVelvovoMobileBusiness
                 End With
             End If
 
-            'Apagar o campo livre, caso esteja sido gravado!
-            If Not IsNothing(mDocOriginalCpLiv) Then
-                If mDocOriginalCpLiv.Rows.Count > 0 Then
-                    ' Each step overwrites result, so the returned value reflects only the last
-                    ' step that ran.
-                    result = GcHlpDb.DocGcCabCpLivresDel(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano)
+            ' A failed delete is returned as it is, and the batch is not set back, so the
+            ' document left behind is not produced a second time.
+            If result.Tipo = Result.enumResultType.Sucess Then
+                'Apagar o campo livre, caso esteja sido gravado!
+                If Not IsNothing(mDocOriginalCpLiv) Then
+                    If mDocOriginalCpLiv.Rows.Count > 0 Then
+                        ' Each later step overwrites result, so the returned value reflects only
+                        ' the last step that ran.
+                        result = GcHlpDb.DocGcCabCpLivresDel(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano)
+                    End If
                 End If
-            End If
 
-            'Repor o estado do ficheiro
-            dRow = DocToImportFindById(velvovoDoc.Header.ExternalId)
-            If Not IsNothing(dRow) Then
-                ' Sets the batch back to the Ficheiro state so it can be picked up again.
-                result = GcHlpDb.GenericBusinessLeiturasEstadoSet(dRow("Terminal"), dRow("Datasync"), GcHlpDb.EstadoLeitura.Ficheiro)
-            Else
-                result.Tipo = Result.enumResultType.Erro
-                result.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)
+                'Repor o estado do ficheiro
+                dRow = DocToImportFindById(velvovoDoc.Header.ExternalId)
+                If Not IsNothing(dRow) Then
+                    ' Sets the batch back to the Ficheiro state so it can be picked up again.
+                    result = GcHlpDb.GenericBusinessLeiturasEstadoSet(dRow("Terminal"), dRow("Datasync"), GcHlpDb.EstadoLeitura.Ficheiro)
+                Else
+                    result.Tipo = Result.enumResultType.Erro
+                    result.Mensagem = String.Format(errDocIdInvalido, velvovoDoc.Header.ExternalId)
+                End If
             End If
 
             'Libertar as estrutrura entre documentos
@@ -803,10 +809,9 @@ Public Class DTVelvovoMobileBusiness
                         .Vendedor = mDocOriginal.Cab.Vendedor
                         .NumeroContribuinte = mDocOriginal.Cab.NumeroContribuinte
                         If mDocOriginal.Cab.DataCarga = "" Then
-                            ' An empty load date becomes today, with the time set to now plus 30
-                            ' minutes. For example, 14:45 gives 15:15, and 23:50 gives 00:20 while
-                            ' the date stays today.
-                            .DataCarga = Date.Now.ToString("dd-MM-yyyy")
+                            ' An empty load date becomes now plus 30 minutes, date and time. For
+                            ' example, 14:45 gives 15:15, and 23:50 gives 00:20 of the next day.
+                            .DataCarga = DateAdd("n", 30, Now).ToString("dd-MM-yyyy")
                             .HoraCarga = Format(DateAdd("n", 30, Now), "HH:mm")
                         Else
                             .DataCarga = mDocOriginal.Cab.DataCarga

@@ -45,8 +45,9 @@ Public Class MeldenoControlTests
         Dim out As String = Run(folder, {"15-12-2026", "101", "42", "AZT", "100", "KG", "", "1", "0.3", "18", "250"},
                                 {"15-12-2026", "101", "42", "AZT", "200", "KG", "", "2", "0.3", "36", "500"})
 
-        ' Each row is listed; the first imports the whole receipt and the second is refused as existing.
-        Assert.Contains("Erro: Documento CMP/1/101/2026 já existe.", out)
+        ' The receipt is listed once and imports both rows.
+        Assert.StartsWith("Importação de 1 documentos.", out)
+        Assert.DoesNotContain("Erro", out)
         Dim db As DataSet = ReadDb(folder, "EMP")
         Assert.Equal(1, db.Tables("DOCGCCAB").Rows.Count)
         Assert.Equal({"001", "002"}, db.Tables("DOCGCLIN").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("ARMAZEM"))))

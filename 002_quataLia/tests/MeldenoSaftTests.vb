@@ -16,7 +16,7 @@ Public Class MeldenoSaftTests
     Private Function Line(n As Integer, code As String, text As String, amount As String, Optional description As String = "") As String
         Return "<Line><LineNumber>" & n & "</LineNumber><ProductCode>" & code & "</ProductCode><ProductDescription>" & text & "</ProductDescription>" &
             If(description = "", "", "<Description>" & description & "</Description>") &
-            "<CreditAmount>" & amount & "</CreditAmount><Tax><TaxPercentage>23</TaxPercentage></Tax></Line>"
+            "<CreditAmount>" & amount & "</CreditAmount><Tax><TaxPercentage>23.00</TaxPercentage></Tax></Line>"
     End Function
 
     Private Function Run(invoices As String) As Tuple(Of String, DataSet)

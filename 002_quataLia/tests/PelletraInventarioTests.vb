@@ -29,10 +29,25 @@ Public Class PelletraInventarioTests
 
         Assert.Contains("Documento: INV/1/1", out)
         Dim lines = ReadDb(folder, "EMP").Tables("DOCGCLIN").Rows.Cast(Of DataRow)().OrderBy(Function(r) CInt(r("NUMLINHA"))).ToList()
-        Assert.Equal({"A1", "A2"}, lines.Select(Function(r) CStr(r("ARTIGO"))))
-        Assert.Equal({5.0, 4.0}, lines.Select(Function(r) CDbl(r("QUANT"))))
-        Assert.Equal({2.5, 1.0}, lines.Select(Function(r) CDbl(r("PRUNIT"))))
+        ' Each row is a line; both rows of A2 take the first one's price.
+        Assert.Equal({"A1", "A2", "A2"}, lines.Select(Function(r) CStr(r("ARTIGO"))))
+        Assert.Equal({5.0, 3.0, 4.0}, lines.Select(Function(r) CDbl(r("QUANT"))))
+        Assert.Equal({2.5, 1.0, 1.0}, lines.Select(Function(r) CDbl(r("PRUNIT"))))
+        Assert.Equal({"A01", "A01", "A02"}, lines.Select(Function(r) CStr(r("ARMAZEM"))))
         Assert.Equal("Porca", lines(1)("DESCRICAO"))
+    End Sub
+
+    <Fact>
+    Public Sub CodeColumnIsTheOneTheSettingsName()
+        Dim folder As String = NewCompany()
+        Dim xlsx As String = Path.Combine(folder, "contagem.xlsx")
+        WriteXlsx(xlsx, "Contagem", {"Ref", "Quantidade", "Preco", "Armazem", "Lote", "LoteForn", "Validade"}, {"A1", "5", "2.5", "A01", "L1", "F1", "2027-01-01"})
+
+        Dim out As String = RunExample(Importer.CustumerProviders.PelletraInventario, folder,
+                                       Settings(folder, xlsx).Select(Function(s) If(s.StartsWith("ExtraParam01="), "ExtraParam01=Ref", s)).ToArray())
+
+        Assert.Contains("Documento: INV/1/1", out)
+        Assert.Equal("A1", ReadDb(folder, "EMP").Tables("DOCGCLIN").Rows(0)("ARTIGO"))
     End Sub
 
     <Fact>

@@ -90,6 +90,21 @@ Public Class QuavivoVendasTests
     End Sub
 
     <Fact>
+    Public Sub UnknownCustomerIsCreatedFromTheBaseOneAndAKnownCodeWithAnotherTaxNumberIsRefused()
+        Dim folder As String = NewCompany()
+        File.WriteAllText(Path.Combine(folder, "VENC010001232024.TXT"), Cliente.Replace("C1", "C9").Replace("500000001", "500000009") & vbLf & "T^ENC" & vbLf & P("A1", "4"))
+        File.WriteAllText(Path.Combine(folder, "VENC010001242024.TXT"), Cliente.Replace("500000001", "599999999") & vbLf & "T^ENC" & vbLf & P("NOVO", "1"))
+
+        Dim out As String = Run(folder)
+
+        Assert.Contains("Documento: GT/1/1", out)
+        Assert.Contains("O par (Codigo,NºContribuinte) do ficheiro (C1,599999999) não coincidem com os da base dados (C1,500000001)", out)
+        Dim clientes = ReadDb(folder, "EMP").Tables("CLIENTES").Rows.Cast(Of DataRow)()
+        Assert.Equal({"BASE", "C1", "C9"}, clientes.Select(Function(r) CStr(r("CODIGO"))).OrderBy(Function(c) c))
+        Assert.Equal("500000009", clientes.Single(Function(r) CStr(r("CODIGO")) = "C9")("NCONTRIB"))
+    End Sub
+
+    <Fact>
     Public Sub FileWithoutLinesGoesBack()
         Dim folder As String = NewCompany()
         Dim txt As String = Path.Combine(folder, "VENC010001232024.TXT")
