@@ -53,7 +53,7 @@ namespace isiTellelioImp
                 Exception exception = ex;
                 str = exception.Message;
                 // Only one level of inner exception is added to the logged message.
-                if (!Information.IsNothing((object)exception.InnerException))
+                if (!Information.IsNothing(exception.InnerException))
                 {
                     str = str + "\r\n" + exception.InnerException.Message;
                 }
@@ -64,7 +64,7 @@ namespace isiTellelioImp
 
         private static void Execute(string sConfigfl)
         {
-            IniFile iniFile = (IniFile)null;
+            IniFile iniFile = null;
             string s = string.Empty;
             IDataProvider provider;
             Importer importer = new Importer();
@@ -73,10 +73,10 @@ namespace isiTellelioImp
             {
                 iniFile = new IniFile(sConfigfl);
                 s = iniFile.Read("Modulos", "Modulos");
-                string str1 = s.Trim().ToUpper();
+                string modulos = s.Trim().ToUpper();
                 // Only modules M4, M8 and M822 are accepted, matched after trimming and
                 // upper-casing. Any other value is logged and nothing is imported.
-                if (Operators.CompareString(str1, "M4", false) == 0 || Operators.CompareString(str1, "M8", false) == 0 || Operators.CompareString(str1, "M822", false) == 0)
+                if (Operators.CompareString(modulos, "M4", false) == 0 || Operators.CompareString(modulos, "M8", false) == 0 || Operators.CompareString(modulos, "M822", false) == 0)
                 {
                     provider = importer.Create(Importer.CustumerProviders.Tellelio);
                     // The provider is let go even when MainImportacao throws; the exception then
@@ -98,24 +98,24 @@ namespace isiTellelioImp
                 ProjectData.SetProjectError(ex);
                 Exception exception = ex;
                 string str = exception.Message;
-                if (!Information.IsNothing((object)exception.InnerException))
+                if (!Information.IsNothing(exception.InnerException))
                     str = str + "\r\n" + exception.InnerException.Message;
                 Module1.Log("isiImporter.txt", str);
                 ProjectData.ClearProjectError();
             }
         }
 
-        private static void MainImportacao(IDataProvider dtpEncMt, IniFile ifl)
+        private static void MainImportacao(IDataProvider provider, IniFile ifl)
         {
             DataTable dataTable;
             Result result;
-            string str1;
-            string str2;
+            string logFolder;
+            string logFile;
             // Turns integer overflow in this block into an exception, which propagates to
             // Execute's handler.
             checked
             {
-                IDataProvider dataProvider = dtpEncMt;
+                IDataProvider dataProvider = provider;
                 dataProvider.DataSource = ifl.Read("Servidor", "Ligação BD ORIGEM");
                 dataProvider.User = ifl.Read("Username", "Ligação BD ORIGEM");
                 dataProvider.Password = ifl.Read("Password", "Ligação BD ORIGEM");
@@ -140,18 +140,17 @@ namespace isiTellelioImp
                 dataProvider.ExtraParam09 = ifl.Read("Data", "Data Inicial");
                 dataProvider.ExtraParam10 = ifl.Read("Sectores", "Sectores de Venda");
                 dataProvider.ExtraParam11 = ifl.Read("Modulos", "Modulos");
-                int result1 = 0;
+                int docCount = 0;
                 string str5 = ifl.Read("ImpNumeroDocs", "Equivalencia Documentos");
-                int.TryParse(str5, out result1);
+                int.TryParse(str5, out docCount);
                 string[] strArray = new string[0];
                 // Next free slot in strArray. It starts at 1, not 0, so the first entry lands at
                 // index 1.
-                int index2 = 1;
-                int num = result1;
+                int nextIndex = 1;
                 // Reads ImpDoc_1 to ImpDoc_N, where N is ImpNumeroDocs. If ImpNumeroDocs is
                 // missing or not numeric, TryParse leaves 0 and no keys are read. Blank entries
                 // are skipped, so gaps in the numbering do not leave empty slots.
-                for (int index3 = 1; index3 <= num; ++index3)
+                for (int index3 = 1; index3 <= docCount; ++index3)
                 {
                     str5 = ifl.Read("ImpDoc_" + index3.ToString().Trim(), "Equivalencia Documentos");
                     if (Operators.CompareString(str5, "", false) != 0)
@@ -160,21 +159,21 @@ namespace isiTellelioImp
                         // filled, so with two entries the array holds three slots: null, first,
                         // second. Consumers of DocumentosEquivalencias must start reading at index
                         // 1.
-                        strArray = (string[])Utils.CopyArray((Array)strArray, (Array)new string[index2 + 1]);
-                        strArray[index2] = str5;
-                        ++index2;
+                        strArray = (string[])Utils.CopyArray(strArray, new string[nextIndex + 1]);
+                        strArray[nextIndex] = str5;
+                        ++nextIndex;
                     }
                 }
                 dataProvider.DocumentosEquivalencias = strArray;
-                dataProvider = (IDataProvider)null;
-                str1 = ifl.Read("perclog", "Api Next");
+                dataProvider = null;
+                logFolder = ifl.Read("perclog", "Api Next");
                 // Ensures the log folder path ends in the platform's directory separator before
                 // appending the file name, so "C:\Logs" and "C:\Logs\" both give
                 // "C:\Logs\isiBatchImporter.TXT" ("/logs" gives "/logs/isiBatchImporter.TXT"). An
                 // empty perclog gives a path at the root.
-                str2 = Conversions.ToString(Operators.ConcatenateObject(Interaction.IIf((string.Compare(Strings.Right(str1, 1), Path.DirectorySeparatorChar.ToString(), false) == 0), (object)str1, (object)(str1 + Path.DirectorySeparatorChar.ToString())), (object)"isiBatchImporter.TXT"));
-                Module1.Log(str2, "Inicio");
-                result = dtpEncMt.ConnectionsOpen();
+                logFile = Conversions.ToString(Operators.ConcatenateObject(Interaction.IIf((string.Compare(Strings.Right(logFolder, 1), Path.DirectorySeparatorChar.ToString(), false) == 0), logFolder, logFolder + Path.DirectorySeparatorChar.ToString()), "isiBatchImporter.TXT"));
+                Module1.Log(logFile, "Inicio");
+                result = provider.ConnectionsOpen();
             }
             // Outside the checked block. When connections fail, no documents are read, but the
             // close and end log lines still run.
@@ -182,12 +181,12 @@ namespace isiTellelioImp
             {
                 if (result.Tipo != Result.EnumResultType.resultOK)
                 {
-                    Module1.Log(str2, "Importação gerou erro ao estabelecer ligações. " + result.Mensagem);
+                    Module1.Log(logFile, "Importação gerou erro ao estabelecer ligações. " + result.Mensagem);
                 }
                 else
                 {
-                    dataTable = dtpEncMt.DocumentosParaImportar;
-                    Module1.Log(str2, "Importação de " + Conversions.ToString(dataTable.Rows.Count) + " documentos.");
+                    dataTable = provider.DocumentosParaImportar;
+                    Module1.Log(logFile, "Importação de " + Conversions.ToString(dataTable.Rows.Count) + " documentos.");
                     IEnumerator iterator = null;
                     try
                     {
@@ -199,52 +198,52 @@ namespace isiTellelioImp
                             row = (DataRow)iterator.Current;
                             // Logs the row Id as the position "x/total". This assumes Id is a running
                             // number and not a key.
-                            Module1.Log(str2, "Inicio Importação de " + ((object)row["Id"]).ToString() + "/" + Conversions.ToString(dataTable.Rows.Count) + ". Documento origem " + ((object)row["DocOrTipo"]).ToString() + "/" + ((object)row["DocOrSerie"]).ToString() + "/" + ((object)row["DocOrNumero"]).ToString());
+                            Module1.Log(logFile, "Inicio Importação de " + row["Id"].ToString() + "/" + Conversions.ToString(dataTable.Rows.Count) + ". Documento origem " + row["DocOrTipo"].ToString() + "/" + row["DocOrSerie"].ToString() + "/" + row["DocOrNumero"].ToString());
                             // Marks the document as in processing before it is loaded. If this fails,
                             // the row is only logged and the loop moves on to the next document.
-                            result = dtpEncMt.DocumentoEmProcessamento(((object)row["Id"]).ToString());
+                            result = provider.DocumentoEmProcessamento(row["Id"].ToString());
                             if (result.Tipo == Result.EnumResultType.resultOK)
                             {
-                                VelvovoDocComercial isiDocComercial = dtpEncMt.DocumentoParaImportar(((object)row["Id"]).ToString());
+                                VelvovoDocComercial isiDocComercial = provider.DocumentoParaImportar(row["Id"].ToString());
                                 // Each stage runs only while Res is still OK, so the first failing
                                 // stage stops the later ones. Its message is the one logged below.
                                 if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
-                                    dtpEncMt.DocumentoPreProcessar(isiDocComercial);
+                                    provider.DocumentoPreProcessar(isiDocComercial);
                                 if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
-                                    dtpEncMt.DocumentoImportar(isiDocComercial);
+                                    provider.DocumentoImportar(isiDocComercial);
                                 if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
-                                    dtpEncMt.DocumentoPosProcessar(isiDocComercial);
+                                    provider.DocumentoPosProcessar(isiDocComercial);
                                 // Marks the document as processed only after load, pre-processing,
                                 // import and post-processing have all succeeded.
                                 if (isiDocComercial.Res.Tipo == Result.EnumResultType.resultOK)
                                 {
-                                    dtpEncMt.DocumentoProcessado(((object)row["Id"]).ToString());
-                                    Module1.Log(str2, "Importação gerou documento: " + isiDocComercial.Header.TipoDocumento + "/" + Conversions.ToString(isiDocComercial.Header.Serie) + "/" + Conversions.ToString(isiDocComercial.Header.NossoNoDocumento));
+                                    provider.DocumentoProcessado(row["Id"].ToString());
+                                    Module1.Log(logFile, "Importação gerou documento: " + isiDocComercial.Header.TipoDocumento + "/" + Conversions.ToString(isiDocComercial.Header.Serie) + "/" + Conversions.ToString(isiDocComercial.Header.NossoNoDocumento));
                                     if (isiDocComercial.DocsCriados.Count > 0)
                                     {
                                         foreach (VelvovoDocComKey isiDocComKey in isiDocComercial.DocsCriados)
-                                            Module1.Log(str2, "Importação gerou sub-documento: " + isiDocComKey.TipoDocumento + "/" + Conversions.ToString(isiDocComKey.Serie) + "/" + Conversions.ToString(isiDocComKey.Numero));
+                                            Module1.Log(logFile, "Importação gerou sub-documento: " + isiDocComKey.TipoDocumento + "/" + Conversions.ToString(isiDocComKey.Serie) + "/" + Conversions.ToString(isiDocComKey.Numero));
                                     }
                                 }
                                 else
                                 {
-                                    Module1.Log(str2, "Importação gerou erro: " + isiDocComercial.Res.Mensagem);
+                                    Module1.Log(logFile, "Importação gerou erro: " + isiDocComercial.Res.Mensagem);
                                     // Cancels any document that failed at any stage. This is done even
                                     // when the failure came from the initial load, so the
                                     // in-processing mark set above is undone. A failed cancel is
                                     // logged, and the loop continues.
-                                    result = dtpEncMt.DocumentoCancelarProcessamento(isiDocComercial);
+                                    result = provider.DocumentoCancelarProcessamento(isiDocComercial);
                                     if (result.Tipo == Result.EnumResultType.resultOK)
-                                        Module1.Log(str2, "Cancelamento de Importação terminou com exito.");
+                                        Module1.Log(logFile, "Cancelamento de Importação terminou com exito.");
                                     else
-                                        Module1.Log(str2, "Cancelamento de Importação terminou com o erro:" + result.Mensagem);
+                                        Module1.Log(logFile, "Cancelamento de Importação terminou com o erro:" + result.Mensagem);
                                 }
                             }
                             else
                             {
-                                Module1.Log(str2, "Importação gerou erro: " + result.Mensagem);
+                                Module1.Log(logFile, "Importação gerou erro: " + result.Mensagem);
                             }
-                            Module1.Log(str2, "Fim Importação de " + ((object)row["Id"]).ToString());
+                            Module1.Log(logFile, "Fim Importação de " + row["Id"].ToString());
                         }
                     }
                     finally
@@ -258,10 +257,10 @@ namespace isiTellelioImp
             {
                 // Connections are closed on both paths, after a failed open as well as after the
                 // loop, and also when the loop throws; Execute then catches the exception.
-                result = dtpEncMt.ConnectionsClose();
+                result = provider.ConnectionsClose();
             }
-            Module1.Log(str2, "Fim");
-            Module1.Log(str2, "");
+            Module1.Log(logFile, "Fim");
+            Module1.Log(logFile, "");
         }
 
         private static void Log(string sFile, string sTxt)
@@ -269,7 +268,7 @@ namespace isiTellelioImp
             // Opens and closes the file on every call, so each line is flushed at once.
             // File.AppendText creates the file if it is missing, but not its folder.
             using (StreamWriter streamWriter = File.AppendText(sFile))
-                streamWriter.WriteLine("{0} {1} :{2}", (object)DateTime.Now.ToString("dd-MM-yyyy"), (object)DateTime.Now.ToString("HH:mm:ss"), (object)sTxt);
+                streamWriter.WriteLine("{0} {1} :{2}", DateTime.Now.ToString("dd-MM-yyyy"), DateTime.Now.ToString("HH:mm:ss"), sTxt);
         }
     }
 }
