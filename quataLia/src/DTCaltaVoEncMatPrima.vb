@@ -345,7 +345,7 @@ Public Class DTCaltavoEncMatPrima
             Dim parms() As String
             Dim tparms() As String
             Dim ndx As Integer = 0
-            Dim six As velvovoGcoConnector2022.VelvovoDocComKeyPar = Nothing
+            Dim kpEquival As velvovoGcoConnector2022.VelvovoDocComKeyPar = Nothing
 
             ' Each assignment replaces the whole list. A malformed entry throws, and the
             ' entries read before it stay in the list.
@@ -366,18 +366,18 @@ Public Class DTCaltavoEncMatPrima
                 If tDocOrigem.Length <> 4 Then Throw New Exception("Documento origem do Conjunto " + ndx.ToString + " de equivalência de documentos está mal definido.")
                 If tDocDestino.Length <> 5 Then Throw New Exception("Documento destino do Conjunto " + ndx.ToString + " de equivalência de documentos está mal definido.")
 
-                six = New velvovoGcoConnector2022.VelvovoDocComKeyPar
-                six.Origem.TipoDocumento = tDocOrigem(0).Trim
+                kpEquival = New velvovoGcoConnector2022.VelvovoDocComKeyPar
+                kpEquival.Origem.TipoDocumento = tDocOrigem(0).Trim
                 ' An empty series becomes 0. CustFile_Equivalencia treats series 0 as the
                 ' fallback match.
-                six.Origem.Serie = IIf(tDocOrigem(1).Trim = "", 0, tDocOrigem(1).Trim)
-                six.Origem.Sector = tDocOrigem(2).Trim
-                six.Origem.DirecaoMovimento = tDocOrigem(3).ToUpper.Trim
-                six.Destino.TipoDocumento = tDocDestino(0).Trim
-                six.Destino.Serie = IIf(tDocDestino(1).Trim = "", 0, tDocDestino(1).Trim)
-                six.Destino.Sector = tDocDestino(2).Trim
-                If tDocDestino(3).Trim.ToUpper = "S" Then six.Destino.Finaliza = True
-                mDocsEquival.Add(six)
+                kpEquival.Origem.Serie = IIf(tDocOrigem(1).Trim = "", 0, tDocOrigem(1).Trim)
+                kpEquival.Origem.Sector = tDocOrigem(2).Trim
+                kpEquival.Origem.DirecaoMovimento = tDocOrigem(3).ToUpper.Trim
+                kpEquival.Destino.TipoDocumento = tDocDestino(0).Trim
+                kpEquival.Destino.Serie = IIf(tDocDestino(1).Trim = "", 0, tDocDestino(1).Trim)
+                kpEquival.Destino.Sector = tDocDestino(2).Trim
+                If tDocDestino(3).Trim.ToUpper = "S" Then kpEquival.Destino.Finaliza = True
+                mDocsEquival.Add(kpEquival)
 
             Next
         End Set
@@ -530,13 +530,13 @@ Public Class DTCaltavoEncMatPrima
         Dim res As New velvovoKernel2022.Result(velvovoKernel2022.Result.EnumResultType.Ok, "")
 
         'Fase de conversão Transferencia do Artigo
-        Dim dkeqv As velvovoGcoConnector2022.VelvovoDocComKeyPar = Nothing
+        Dim kpDest As velvovoGcoConnector2022.VelvovoDocComKeyPar = Nothing
         Try
             ' The destination document comes from ExtraParam02, not from the
             ' DocumentosEquivalencias list. A malformed value throws, and the error is
             ' reported with this method's name in front.
-            dkeqv = CustFile_DocACriar(mExtraParam02)
-            If IsNothing(dkeqv) Then
+            kpDest = CustFile_DocACriar(mExtraParam02)
+            If IsNothing(kpDest) Then
                 res.Tipo = velvovoKernel2022.Result.EnumResultType.Err
                 res.Mensagem = String.Format(errNoEqvParaDoc, velvovoDoc.Header.ExternalId)
             Else
@@ -545,9 +545,9 @@ Public Class DTCaltavoEncMatPrima
                 With velvovoDoc.Header
                     .TipoMovimento = "T"
                     .Terceiro = mExtraParam01
-                    .TipoDocumento = dkeqv.Destino.TipoDocumento
-                    .Serie = dkeqv.Destino.Serie
-                    .Sector = dkeqv.Destino.Sector
+                    .TipoDocumento = kpDest.Destino.TipoDocumento
+                    .Serie = kpDest.Destino.Serie
+                    .Sector = kpDest.Destino.Sector
                     ' Dates are text in dd-MM-yyyy format, taken from the local clock at
                     ' import time.
                     .Data = Format(Now, "dd-MM-yyyy")
@@ -562,7 +562,7 @@ Public Class DTCaltavoEncMatPrima
                 ' Assume linhas comuns a todos os documento
                 For Each ln As velvovoGcoConnector2022.VelvovoDocComLine In velvovoDoc.Lines
                     With ln
-                        .TipoDeLinha = 1 ' Artigo
+                        .TipoDeLinha = velvovoGcoConnector2022.EnumHlpVelvovoGco.TipoLinha.Artigo
                         .UseDefaultDesconto = True ' Utiliza a definição do artigo
                         .UseDefaultDescricao = True ' Utiliza a definição do artigo
                         ' The unit price is not taken from the article. It is the PRUNIT
@@ -900,19 +900,19 @@ Public Class DTCaltavoEncMatPrima
             ' Splitting on LF and then removing CR accepts both LF and CRLF files.
             Dim vDocs() As String = stmp.Split(vbLf)
             Dim tDoc() As String
-            Dim CodBarras As String = ""
+            Dim linha As String = ""
             Dim lncount As Integer = 0
             For Each stmp In vDocs
                 lncount += 1
                 If lncount = 1 Then Continue For ' Hearders provides information not really needed.
                 'Processar linha
-                CodBarras = stmp.Replace(Convert.ToString(Chr(13)), "")
-                If CodBarras.Length = 0 Then Continue For ' Ignora linhas vazias
+                linha = stmp.Replace(Convert.ToString(Chr(13)), "")
+                If linha.Length = 0 Then Continue For ' Ignora linhas vazias
                 ' Each data line is barcode|our lot|their lot|roll|location|quantity. Example:
                 ' "123|L1|V1|R1|A01|5". A line with fewer than six fields throws, and the
                 ' whole message is then replaced by the exception text. Lines added before
                 ' that stay in Lns.
-                tDoc = CodBarras.Split("|")
+                tDoc = linha.Split("|")
                 art = velvovoGcoConnector2022.GcHlpDb.ArtigosByCodBarrasActivo(tDoc(0))
                 ' An unknown barcode does not stop the loop. Every such line is added to the
                 ' message and the result becomes an error, so all bad barcodes are reported in
@@ -1027,29 +1027,29 @@ Public Class DTCaltavoEncMatPrima
         ' Novo teste de documentos. O destino sera imediato
         Dim checkDoc As velvovoGcoConnector2022.VelvovoDocComKeyPar = Nothing
         checkDoc = Nothing
-        Dim dtub As String = String.Empty
-        Dim dthd As String = String.Empty
-        Dim dtther As String = String.Empty
-        Dim dtip As Integer = 0
+        Dim docTipo As String = String.Empty
+        Dim docDirMov As String = String.Empty
+        Dim docSector As String = String.Empty
+        Dim docSerie As Integer = 0
         If velvovoDoc.DocsOriginais.Count > 0 Then
-            dtub = velvovoDoc.DocsOriginais.Item(0).TipoDocumento.ToUpper
-            dtip = velvovoDoc.DocsOriginais.Item(0).Serie
-            dtther = velvovoDoc.DocsOriginais.Item(0).Sector.ToUpper
-            dthd = velvovoDoc.DocsOriginais.Item(0).DirecaoMovimento.ToUpper
+            docTipo = velvovoDoc.DocsOriginais.Item(0).TipoDocumento.ToUpper
+            docSerie = velvovoDoc.DocsOriginais.Item(0).Serie
+            docSector = velvovoDoc.DocsOriginais.Item(0).Sector.ToUpper
+            docDirMov = velvovoDoc.DocsOriginais.Item(0).DirecaoMovimento.ToUpper
             ' Lookup values are uppercased, but only the stored direction was uppercased when
             ' configured. Origin type and sector must therefore be configured in upper case to
             ' match.
-            checkDoc = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = dtub AndAlso
-                                                        x.Origem.Serie = dtip AndAlso
-                                                        x.Origem.Sector = dtther AndAlso
-                                                        x.Origem.DirecaoMovimento = dthd)
+            checkDoc = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = docTipo AndAlso
+                                                        x.Origem.Serie = docSerie AndAlso
+                                                        x.Origem.Sector = docSector AndAlso
+                                                        x.Origem.DirecaoMovimento = docDirMov)
 
             ' Danger. Non matching found. Try neasties match: Doc+Sector only! Serie is zero!
             ' Special case when the moment of conversion between regimes
-            If IsNothing(checkDoc) Then checkDoc = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = dtub AndAlso
+            If IsNothing(checkDoc) Then checkDoc = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = docTipo AndAlso
                                                         x.Origem.Serie = 0 AndAlso
-                                                        x.Origem.Sector = dtther AndAlso
-                                                        x.Origem.DirecaoMovimento = dthd)
+                                                        x.Origem.Sector = docSector AndAlso
+                                                        x.Origem.DirecaoMovimento = docDirMov)
 
         End If
         Return checkDoc
@@ -1088,14 +1088,12 @@ Public Class DTCaltavoEncMatPrima
         Return DocToImportFindById
     End Function
     Private Function ApiInicializar() As velvovoKernel2022.Result
-        Dim res As velvovoKernel2022.Result = Nothing
         ' The API object is created once and reused. Inicializar runs again on every
         ' ConnectionsOpen.
         If IsNothing(mApiXGCO) Then
             mApiXGCO = New velvovoGcoConnector2022.BaseXGCOApi
         End If
-        res = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-        Return res
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
     Private Function ApiFinalizar() As velvovoKernel2022.Result
         ApiFinalizar = New velvovoKernel2022.Result(velvovoKernel2022.Result.EnumResultType.Ok, "")

@@ -877,8 +877,6 @@ Public Class DTPelletraInventario
     End Function
 
     Private Function ApiInicializar() As Result
-        Dim Res As Result = Nothing
-
         ' The API object is created once and kept across later ConnectionsOpen calls, while
         ' Inicializar runs on every call.
         If IsNothing(mApiXGCO) Then
@@ -886,15 +884,13 @@ Public Class DTPelletraInventario
             mApiXGCO.VersaoGestaoEmpresarial = BaseXGCOApi.VersoesGestaoEmpresarial.VSG2012R2
         End If
 
-        Res = mApiXGCO.Inicializar(mXGCOPercWin,
-                                   mXGCOPercLog,
-                                   mXGCOEmpresa,
-                                   mXGCOLogin,
-                                   mXGCOPassword,
-                                   mXGCOLoginAlt,
-                                   mXGCOPasswordAlt)
-
-        Return Res
+        Return mApiXGCO.Inicializar(mXGCOPercWin,
+                                    mXGCOPercLog,
+                                    mXGCOEmpresa,
+                                    mXGCOLogin,
+                                    mXGCOPassword,
+                                    mXGCOLoginAlt,
+                                    mXGCOPasswordAlt)
     End Function
 
     Private Function ApiFinalizar() As Result
