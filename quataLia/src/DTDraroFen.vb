@@ -341,7 +341,7 @@ Public Class DTDraroFen
         Set(value As String())
             Dim i As Integer = 0
             Dim temp() As String
-            Dim eo As VelvovoDocComKeyPar = Nothing
+            Dim eqKey As VelvovoDocComKeyPar = Nothing
             ' Assigning replaces the whole set. A malformed entry throws, and only the entries
             ' before it remain.
             mDocsEquival.Clear()
@@ -365,27 +365,27 @@ Public Class DTDraroFen
                         Throw New Exception("Documento destino do Conjunto " + x.ToString + " de equivalência de documentos está mal definido.")
                     End If
 
-                    eo = New VelvovoDocComKeyPar()
-                    eo.Origem.TipoDocumento = Orig(0).Trim().ToUpper()
+                    eqKey = New VelvovoDocComKeyPar()
+                    eqKey.Origem.TipoDocumento = Orig(0).Trim().ToUpper()
                     ' A blank series becomes 0. Any other non-numeric text makes CInt throw.
-                    eo.Origem.Serie = CInt(IIf(Orig(1).Trim = "", 0, Orig(1).Trim))
-                    eo.Origem.Sector = Orig(2).Trim().ToUpper()
-                    eo.Origem.DirecaoMovimento = Orig(3).ToUpper().Trim()
+                    eqKey.Origem.Serie = CInt(IIf(Orig(1).Trim = "", 0, Orig(1).Trim))
+                    eqKey.Origem.Sector = Orig(2).Trim().ToUpper()
+                    eqKey.Origem.DirecaoMovimento = Orig(3).ToUpper().Trim()
 
-                    eo.Destino.TipoDocumento = Des(0).Trim().ToUpper()
-                    eo.Destino.Serie = CInt(IIf(Des(1).Trim = "", 0, Des(1).Trim))
-                    eo.Destino.Sector = Des(2).Trim().ToUpper()
+                    eqKey.Destino.TipoDocumento = Des(0).Trim().ToUpper()
+                    eqKey.Destino.Serie = CInt(IIf(Des(1).Trim = "", 0, Des(1).Trim))
+                    eqKey.Destino.Sector = Des(2).Trim().ToUpper()
                     ' Only "S" turns a flag on. Any other value leaves the default.
                     If Des(3).Trim().ToUpper() = "S" Then
-                        eo.Destino.Finaliza = True
+                        eqKey.Destino.Finaliza = True
                     End If
                     If Des(4).Trim().ToUpper() = "S" Then
-                        eo.Destino.Imprime = True
+                        eqKey.Destino.Imprime = True
                     End If
                     If Des(5).Trim().ToUpper() = "S" Then
-                        eo.Destino.GeraMovContabilisticos = True
+                        eqKey.Destino.GeraMovContabilisticos = True
                     End If
-                    mDocsEquival.Add(eo)
+                    mDocsEquival.Add(eqKey)
                 End If
 
             Next
@@ -750,7 +750,7 @@ Public Class DTDraroFen
     Public Function CustFile_ValidarTerceiro(ByVal xmlProcFile As XmlDocument, ByVal docheader As VelvovoDocComHeader) As Result
 
         Dim temp As New Result(0, "")
-        Dim tempConv As Result = Nothing
+        Dim resDadosCli As Result = Nothing
 
         Try
             Dim clientes As DataTable = Nothing
@@ -766,7 +766,7 @@ Public Class DTDraroFen
                 Else
                     rowCliente = clientes.Rows(0)
                     Dim dtDadosCli As DataTable = Nothing
-                    tempConv = CustFile_GetTerceiro(xmlProcFile, dtDadosCli)
+                    resDadosCli = CustFile_GetTerceiro(xmlProcFile, dtDadosCli)
                     If dtDadosCli.Rows.Count > 0 Then
                         Dim dr As DataRow = dtDadosCli(0)
                         rowCliente("NOME") = dr("Nome")
@@ -955,7 +955,7 @@ Public Class DTDraroFen
         Dim table As New DataTable
         Dim lnContagem As Integer = 0
         Dim xLine As VelvovoDocComLine = Nothing
-        Dim tempConv As New Result(0, "")
+        Dim resArtigo As New Result(0, "")
 
         Try
             temp = CustFile_ProcessaXml(xmlProcFile, table)
@@ -963,9 +963,9 @@ Public Class DTDraroFen
                 '***Inserir nova linha
                 Dim products As DataRow() = table.Select("type='product'")
                 For Each prod As DataRow In products
-                    tempConv = CustFile_ValidarArtigos(prod("DisplayNumber"), prod("ItemKind"))
+                    resArtigo = CustFile_ValidarArtigos(prod("DisplayNumber"), prod("ItemKind"))
 
-                    If tempConv.Tipo = Result.EnumResultType.Sucesso Then
+                    If resArtigo.Tipo = Result.EnumResultType.Sucesso Then
                         lnContagem += 1
                         xLine = New VelvovoDocComLine
                         xLine.Armazem = mExtraParam03
@@ -1041,43 +1041,43 @@ Public Class DTDraroFen
                 Next
 
                 '***Inserir serviços Fechados
-                Dim msg As String = String.Empty
+                Dim codArtigo As String = String.Empty
                 ' Standalone services, those with an empty idSource, come after all products. An
                 ' empty DisplayNumber falls back to ExtraParam04 without creating an item.
-                Dim products0 As DataRow() = table.Select("type='service' AND idSource= ''")
-                For Each prod0 As DataRow In products0
-                    msg = GcHlpDb.NotNull(prod0("DisplayNumber"), "")
-                    If msg = "" Then
-                        msg = mExtraParam04
-                        tempConv.Tipo = Result.EnumResultType.Sucesso
+                Dim servicosFechados As DataRow() = table.Select("type='service' AND idSource= ''")
+                For Each servicoFechado As DataRow In servicosFechados
+                    codArtigo = GcHlpDb.NotNull(servicoFechado("DisplayNumber"), "")
+                    If codArtigo = "" Then
+                        codArtigo = mExtraParam04
+                        resArtigo.Tipo = Result.EnumResultType.Sucesso
                     Else
-                        tempConv = CustFile_ValidarArtigos(msg, prod0("ItemKind"))
+                        resArtigo = CustFile_ValidarArtigos(codArtigo, servicoFechado("ItemKind"))
                     End If
 
-                    If tempConv.Tipo = Result.EnumResultType.Sucesso Then
+                    If resArtigo.Tipo = Result.EnumResultType.Sucesso Then
                         lnContagem += 1
                         xLine = New VelvovoDocComLine
                         xLine.Armazem = mExtraParam03
-                        xLine.Artigo = msg
-                        xLine.Descricao = prod0("ItemKind")
+                        xLine.Artigo = codArtigo
+                        xLine.Descricao = servicoFechado("ItemKind")
                         If d.Header.DocReference IsNot Nothing AndAlso d.Header.DocReference <> "" Then
                             ' Only a file that refers to a source invoice takes Reason and Observacoes
                             ' from its standalone services; the last one processed wins.
-                            d.Header.Reason = prod0("ItemName").ToString
-                            d.Header.Observacoes = prod0("ItemName").ToString
+                            d.Header.Reason = servicoFechado("ItemName").ToString
+                            d.Header.Observacoes = servicoFechado("ItemName").ToString
                         End If
                         xLine.UseDefaultDescricao = False
                         xLine.Estado = 1 'Importado
-                        xLine.PrecoUnitario = Math.Abs(prod0("PrGross")) - Math.Abs(prod0("PrTaxVal"))
+                        xLine.PrecoUnitario = Math.Abs(servicoFechado("PrGross")) - Math.Abs(servicoFechado("PrTaxVal"))
                         xLine.UseDefaultPrecoUnitario = False
 
                         xLine.Quantidade = 1
 
-                        xLine.TaxaIva = GcHlpDb.NotNull(prod0("PrTaxRate"), 0) * 100
+                        xLine.TaxaIva = GcHlpDb.NotNull(servicoFechado("PrTaxRate"), 0) * 100
 
                         xLine.UseDefaultTaxaIva = False
                         ' A negative gross amount selects line type 3 instead of 1.
-                        If prod0("PrGross") >= 0 Then
+                        If servicoFechado("PrGross") >= 0 Then
                             xLine.TipoDeLinha = 1
                         Else
                             xLine.TipoDeLinha = 3
@@ -1098,15 +1098,15 @@ Public Class DTDraroFen
                 CustFile_LinhaEmBranco(lnContagem, d)
                 ' Cancellation texts become text-only lines with no item and quantity 0, so they
                 ' add no value.
-                Dim servicos0 As DataRow() = table.Select("type='TextCancelation' AND idSource= ''")
-                For Each prodservice0 As DataRow In servicos0
-                    msg = ""
+                Dim textosCancelamento As DataRow() = table.Select("type='TextCancelation' AND idSource= ''")
+                For Each textoCancelamento As DataRow In textosCancelamento
+                    codArtigo = ""
 
                     lnContagem += 1
                     xLine = New VelvovoDocComLine
                     xLine.Armazem = ""
-                    xLine.Artigo = msg
-                    xLine.Descricao = prodservice0("PlainText")
+                    xLine.Artigo = codArtigo
+                    xLine.Descricao = textoCancelamento("PlainText")
                     xLine.UseDefaultDescricao = False
                     xLine.Estado = 1 'Importado
 
@@ -1126,8 +1126,8 @@ Public Class DTDraroFen
                     d.Lines.Add(xLine)
                 Next
                 '***Verificar se existe desconto
-                Dim rowsDescob As DataRow() = table.Select("type='discount'")
-                For Each rowDesc As DataRow In rowsDescob
+                Dim rowsDescontos As DataRow() = table.Select("type='discount'")
+                For Each rowDesc As DataRow In rowsDescontos
                     lnContagem += 1
                     xLine = New VelvovoDocComLine
                     xLine.Armazem = ""
@@ -1378,8 +1378,7 @@ Public Class DTDraroFen
             If Not IsNothing(xNode) Then
                 ' CDate parses with the current culture. The date is then stored as text in
                 ' day-month-year form, and load and unload dates take the same value.
-                Dim somedate As Date = CDate(xNode.InnerText)
-                dh.Data = Format(somedate, "dd-MM-yyyy")
+                dh.Data = Format(CDate(xNode.InnerText), "dd-MM-yyyy")
 
                 dh.DataCarga = dh.Data
                 dh.DataDescarga = dh.Data
@@ -1483,9 +1482,7 @@ Public Class DTDraroFen
     Private Function DocToImportFindById(id As String) As DataRow
         Dim row As DataRow = Nothing
 
-        Dim filter As String = "Id ='" & id & "'"
-
-        Dim foundRows = mDocToImport.Select(filter)
+        Dim foundRows = mDocToImport.Select("Id ='" & id & "'")
 
         Dim i As Integer
         For i = 0 To foundRows.GetUpperBound(0)
@@ -1497,8 +1494,6 @@ Public Class DTDraroFen
     End Function
 
     Private Function ApiInicializar() As Result
-        Dim temp As Result = Nothing
-
         ' The API object is created once and reused across connections, and only initialised again
         ' here.
         If IsNothing(mApiXGCO) Then
@@ -1506,9 +1501,7 @@ Public Class DTDraroFen
         End If
         mApiXGCO.VersaoGestaoEmpresarial = BaseXGCOApi.VersoesGestaoEmpresarial.ver100
 
-        temp = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-
-        Return temp
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
 
     Private Function ApiFinalizar() As Result
@@ -1540,9 +1533,7 @@ Public Class DTDraroFen
     End Function
 
     Private Function LibertarEstruturasEntreExecucoes() As Result
-        Dim temp As New Result(0, "")
-
-        Return temp
+        Return New Result(0, "")
     End Function
 
 End Class
