@@ -361,29 +361,29 @@ Public Class DTGenericVendasBusiness
             ' direction. Destination fields are type, series, sector and a finalise flag. For
             ' example, "A,1,X,s;B,,Y,S" gives origin A/1/X/S and destination B/0/Y, which
             ' finalises.
-            Dim Str() As String
-            Dim Tmp1() As String
+            Dim ConjuntoDeEquivalencias() As String
+            Dim lParSplit() As String
             Dim i As Integer = 0
             Dim Par As VelvovoDocComKeyPar = Nothing
 
             ' Clearing first means each assignment replaces the whole set rather than adding to
-            ' it. A Nothing array throws at Str.Length below.
+            ' it. A Nothing array throws at ConjuntoDeEquivalencias.Length below.
             mDocsEquival.Clear()
-            Str = value
+            ConjuntoDeEquivalencias = value
             Dim dcOrig() As String
             Dim dcDest() As String
             ' The loop starts at 1, so element 0 is never parsed. The number in the error messages
             ' is the array index.
-            For i = 1 To Str.Length - 1
-                If Str(i) = "" Then
+            For i = 1 To ConjuntoDeEquivalencias.Length - 1
+                If ConjuntoDeEquivalencias(i) = "" Then
                     Continue For
                 End If
-                Tmp1 = Str(i).Split(";")
-                If Tmp1.Length <> 2 Then
+                lParSplit = ConjuntoDeEquivalencias(i).Split(";")
+                If lParSplit.Length <> 2 Then
                     Throw New Exception("Conjunto " & i.ToString & " de equivalência de documentos está mal definido.")
                 End If
-                dcOrig = Tmp1(0).Split(",")
-                dcDest = Tmp1(1).Split(",")
+                dcOrig = lParSplit(0).Split(",")
+                dcDest = lParSplit(1).Split(",")
                 If dcOrig.Length <> 4 Then
                     Throw New Exception("Documento origem do Conjunto " & i.ToString & " de equivalência de documentos está mal definido.")
                 End If
@@ -516,7 +516,7 @@ Public Class DTGenericVendasBusiness
 
             ' Uppercased, as DocComercialBuildHeader does, so a lowercase "s" is checked too.
             If UCase(Idoc.Header.TipoMovimento) = "S" Then 'Só controlamos quando é saída de stock
-                Dim Aux As String = String.Empty
+                Dim Mensagem As String = String.Empty
                 For Each l As VelvovoDocComLine In Idoc.Lines
                     ' Controlo de existencias
                     If l.StkCtrlStock = -1 Then 'Não é -1 no caso de serviços, condutores ou equipamentos    
@@ -524,14 +524,14 @@ Public Class DTGenericVendasBusiness
                         ' items. For example, Quantidade 12 against StkArm 10 reports 12 needed
                         ' and 10 in stock.
                         If l.Quantidade > l.StkArm Then
-                            Aux &= String.Format(errNoStkNoArtigo, l.Artigo, l.Quantidade, l.StkArm, l.Armazem) & vbCrLf
+                            Mensagem &= String.Format(errNoStkNoArtigo, l.Artigo, l.Quantidade, l.StkArm, l.Armazem) & vbCrLf
                         End If
                     End If
                 Next
-                If Aux <> String.Empty Then
-                    Aux = errNoStkNoArmazem & vbCrLf & Aux
+                If Mensagem <> String.Empty Then
+                    Mensagem = errNoStkNoArmazem & vbCrLf & Mensagem
                     lRes.Tipo = Result.EnumResultType.Error
-                    lRes.Mensagem = Aux
+                    lRes.Mensagem = Mensagem
                 End If
             End If
         Catch ex As Exception
@@ -780,31 +780,31 @@ Public Class DTGenericVendasBusiness
     ''' callers always get a usable schema.
     ''' </summary>
     Private Function BuildDocumentsList() As DataTable
-        Dim aT As New DataTable
+        Dim dt As New DataTable
 
-        aT.Columns.Add("ID", GetType(String))
-        aT.Columns.Add("FileName", GetType(String))
-        aT.Columns.Add("Terminal", GetType(String))
-        aT.Columns.Add("DataSync", GetType(String))
-        aT.Columns.Add("Terceiro", GetType(String))
-        aT.Columns.Add("TerceiroNome", GetType(String))
-        aT.Columns.Add("DocOrTipo", GetType(String))
-        aT.Columns.Add("DocOrSerie", GetType(String))
-        aT.Columns.Add("DocOrNumero", GetType(String))
-        aT.Columns.Add("DocOrAno", GetType(String))
-        aT.Columns.Add("Estado", GetType(Integer))
-        Return aT
+        dt.Columns.Add("ID", GetType(String))
+        dt.Columns.Add("FileName", GetType(String))
+        dt.Columns.Add("Terminal", GetType(String))
+        dt.Columns.Add("DataSync", GetType(String))
+        dt.Columns.Add("Terceiro", GetType(String))
+        dt.Columns.Add("TerceiroNome", GetType(String))
+        dt.Columns.Add("DocOrTipo", GetType(String))
+        dt.Columns.Add("DocOrSerie", GetType(String))
+        dt.Columns.Add("DocOrNumero", GetType(String))
+        dt.Columns.Add("DocOrAno", GetType(String))
+        dt.Columns.Add("Estado", GetType(Integer))
+        Return dt
     End Function
 
     Private Function DocComercialBuildHeader(velvovoDoc As VelvovoDocComercial) As Result
         Dim Lres As New Result(Result.EnumResultType.Ok, "")
-        Dim DocSector As VelvovoDocComKeyPar = Nothing
+        Dim lPar As VelvovoDocComKeyPar = Nothing
         Dim Origem As String = String.Empty
         Dim Serie As Integer = 0
         Dim Sector As String = String.Empty
         Dim MovimentoOriginal As String = String.Empty
         Dim Tb_Terc As DataTable = Nothing
-        Dim Tb_Entidade As DataRow = Nothing
+        Dim drEntidade As DataRow = Nothing
 
         Try
             ' Seleccionar a Eqquivalencia de documentos
@@ -816,16 +816,16 @@ Public Class DTGenericVendasBusiness
             MovimentoOriginal = velvovoDoc.Header.TipoMovimento.ToUpper
             ' All four origin fields must match exactly. Type and sector are compared
             ' case-sensitively.
-            DocSector = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = Origem AndAlso x.Origem.Serie = Serie AndAlso x.Origem.Sector = Sector AndAlso x.Origem.DirecaoMovimento = MovimentoOriginal)
-            If IsNothing(DocSector) Then
+            lPar = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = Origem AndAlso x.Origem.Serie = Serie AndAlso x.Origem.Sector = Sector AndAlso x.Origem.DirecaoMovimento = MovimentoOriginal)
+            If IsNothing(lPar) Then
                 Lres.Tipo = Result.EnumResultType.Error
                 Lres.Mensagem = String.Format(errNoEqvParaDoc, velvovoDoc.Header.ExternalId)
             Else
                 With velvovoDoc.Header
-                    .TipoDocumento = DocSector.Destino.TipoDocumento
-                    .Serie = DocSector.Destino.Serie
-                    .Sector = DocSector.Destino.Sector
-                    .Finaliza = DocSector.Destino.Finaliza
+                    .TipoDocumento = lPar.Destino.TipoDocumento
+                    .Serie = lPar.Destino.Serie
+                    .Sector = lPar.Destino.Sector
+                    .Finaliza = lPar.Destino.Finaliza
                     ' This is a string in dd-MM-yyyy form for the current day.
                     .Data = DateTime.Now.ToString("dd-MM-yyyy")
                     .Origem = BaseXGCOApi.NextOrigemDocumento.Lancamento
@@ -880,7 +880,7 @@ Public Class DTGenericVendasBusiness
                         End If
                     Else
                         Tb_Terc = Nothing
-                        Tb_Entidade = Nothing
+                        drEntidade = Nothing
                         ' Only types 1 and 2 trigger a lookup. Any other value leaves discount,
                         ' vendor and taxpayer number as they are.
                         If .TipoTerceiro = 1 Then 'Fornecedor
@@ -888,23 +888,23 @@ Public Class DTGenericVendasBusiness
                             ' the filter.
                             Tb_Terc = GcHlpDb.FornecedoresGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", GcHlpDb.Atributos.Nenhum)
                             If Tb_Terc.Rows.Count > 0 Then
-                                Tb_Entidade = Tb_Terc.Rows(0)
+                                drEntidade = Tb_Terc.Rows(0)
                                 ' Suppliers use DESCCOM while customers use DESCCOMP. An
                                 ' unparsable value gives a 0 header discount.
-                                If Double.TryParse(Tb_Entidade("DESCCOM"), .DescontoCabecalho) = False Then
+                                If Double.TryParse(drEntidade("DESCCOM"), .DescontoCabecalho) = False Then
                                     .DescontoCabecalho = 0
                                 End If
-                                .NumeroContribuinte = Tb_Entidade("NCONTRIB")
+                                .NumeroContribuinte = drEntidade("NCONTRIB")
                             End If
                         ElseIf .TipoTerceiro = 2 Then 'Cliente
                             Tb_Terc = GcHlpDb.ClientesGenericQuery("CODIGO='" & Replace(.Terceiro, "'", "''") & "'", "", GcHlpDb.Atributos.Nenhum)
                             If Tb_Terc.Rows.Count > 0 Then
-                                Tb_Entidade = Tb_Terc.Rows(0)
-                                If Double.TryParse(Tb_Entidade("DESCCOMP"), .DescontoCabecalho) = False Then
+                                drEntidade = Tb_Terc.Rows(0)
+                                If Double.TryParse(drEntidade("DESCCOMP"), .DescontoCabecalho) = False Then
                                     .DescontoCabecalho = 0
                                 End If
-                                .Vendedor = Tb_Entidade("VENDEDOR")
-                                .NumeroContribuinte = Tb_Entidade("NCONTRIB")
+                                .Vendedor = drEntidade("VENDEDOR")
+                                .NumeroContribuinte = drEntidade("NCONTRIB")
                             End If
                         End If
                         .DataCarga = DateTime.Now.ToString("dd-MM-yyyy")
@@ -1038,8 +1038,8 @@ Public Class DTGenericVendasBusiness
     Private Function DocToImportFindById(id As String) As DataRow
         Dim Drw As DataRow = Nothing
         ' Quotes are doubled so the ID stays one literal inside the DataTable.Select filter.
-        Dim Srt As String = "Id ='" & Replace(id, "'", "''") & "'"
-        Dim Drws() As DataRow = mDocToImport.Select(Srt)
+        Dim Filtro As String = "Id ='" & Replace(id, "'", "''") & "'"
+        Dim Drws() As DataRow = mDocToImport.Select(Filtro)
         Dim i As Integer = 0
 
         ' This returns the first match. With no match, GetUpperBound(0) is -1, the loop does not
@@ -1052,8 +1052,6 @@ Public Class DTGenericVendasBusiness
     End Function
 
     Private Function ApiInicializar() As Result
-        Dim Lres As Result = Nothing
-
         ' The existing instance is reused across reopenings, and only the first call creates it.
         If IsNothing(mApiXGCO) Then
             mApiXGCO = New BaseXGCOApi
@@ -1064,8 +1062,7 @@ Public Class DTGenericVendasBusiness
         ElseIf GcHlpDb.mModulo = "M122" Then
             mApiXGCO.VersaoGestaoEmpresarial = BaseXGCOApi.VersoesGestaoEmpresarial.VelvovoGestao
         End If
-        Lres = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-        Return Lres
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
 
     Private Function ApiFinalizar() As Result
@@ -1097,8 +1094,7 @@ Public Class DTGenericVendasBusiness
     End Function
 
     Private Function LibertarEstruturasEntreExecucoes() As Result
-        Dim Lres As New Result(Result.EnumResultType.Ok, "")
-        Return Lres
+        Return New Result(Result.EnumResultType.Ok, "")
     End Function
 
 #End Region

@@ -1044,18 +1044,18 @@ Public Class DTVelvovoMobileBusiness
 
     Private Function DocToImportFindById(id As String) As DataRow
         Dim lRow As DataRow = Nothing
-        Dim lTabelas() As DataRow
-        Dim strY As String
+        Dim lRows() As DataRow
+        Dim Filtro As String
         Dim Contador As Integer
 
         ' Single quotes are doubled so the id cannot break the filter expression. Only the first
         ' match is returned, and Nothing when there is none, because an empty result gives an
         ' upper bound of -1 and the loop never runs.
-        strY = "Id ='" & Replace(id, "'", "''") & "'"
-        lTabelas = mDocToImport.Select(strY)
+        Filtro = "Id ='" & Replace(id, "'", "''") & "'"
+        lRows = mDocToImport.Select(Filtro)
 
-        For Contador = 0 To lTabelas.GetUpperBound(0)
-            lRow = lTabelas(Contador)
+        For Contador = 0 To lRows.GetUpperBound(0)
+            lRow = lRows(Contador)
             Exit For
         Next
 
@@ -1063,8 +1063,6 @@ Public Class DTVelvovoMobileBusiness
     End Function
 
     Private Function ApiInicializar() As Result
-        Dim lresult As Result = Nothing
-
         If IsNothing(mApiXGCO) Then
             mApiXGCO = New BaseXGCOApi
 
@@ -1081,9 +1079,7 @@ Public Class DTVelvovoMobileBusiness
         End If
 
         'Iniciar API
-        lresult = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-
-        Return lresult
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
 
     Private Function ApiFinalizar() As Result
@@ -1119,9 +1115,7 @@ Public Class DTVelvovoMobileBusiness
     End Function
 
     Private Function LibertarEstruturasEntreExecucoes() As Result
-        Dim lresult As New Result
-
-        Return lresult
+        Return New Result
     End Function
 
 #End Region
