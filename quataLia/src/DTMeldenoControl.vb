@@ -403,8 +403,7 @@ Public Class DTMeldenoControl
     End Property
 
     Public Function DocumentoEmProcessamento(id As String) As Result Implements IDataProvider.DocumentoEmProcessamento
-        Dim res As New Result
-        Return res
+        Return New Result
     End Function
     ''' <summary>
     ''' Builds the document to import from the row matching id. Errors are returned in newDoc.Res,
@@ -456,8 +455,7 @@ Public Class DTMeldenoControl
 
     End Function
     Public Function DocumentoProcessado(id As String) As Result Implements IDataProvider.DocumentoProcessado
-        Dim res As New Result
-        Return res
+        Return New Result
     End Function
     ''' <summary>
     ''' A new DocumentoComercial is created per document and needs mApiXGCO from ConnectionsOpen. A
@@ -486,7 +484,6 @@ Public Class DTMeldenoControl
         Dim keyPar As VelvovoDocComKeyPar = Nothing
         Dim docRow As DataRow
         Dim docRowsAll() As DataRow
-        Dim cabTarget As VelvovoDocComHeader
         Dim cpLivre() As String
 
         Try
@@ -503,8 +500,7 @@ Public Class DTMeldenoControl
             ' come from that row's columns.
             If docRowsAll.Length > 0 Then docRow = docRowsAll(0)
 
-            cabTarget = isiDoc.Header
-            With cabTarget
+            With isiDoc.Header
                 .TipoMovimento = "C"
                 ' Left-pads the supplier to 5 characters: "42" becomes "00042". Longer codes keep
                 ' only their last 5 characters.
@@ -532,7 +528,7 @@ Public Class DTMeldenoControl
             ' not applied on insert. The price stays as computed.
             For Each newLn In isiDoc.Lines
                 With newLn
-                    .TipoDeLinha = 1    ' Artigo
+                    .TipoDeLinha = EnumHlpVelvovoGco.TipoLinha.Artigo
                     .UseDefaultDesconto = False
                     .UseDefaultPrecoUnitario = False
                     .UseDefaultTaxaIva = True
@@ -765,7 +761,7 @@ Public Class DTMeldenoControl
                     ' LinhaDeContagem counts created lines, leftover lines included, so it does
                     ' not match the spreadsheet row position.
                     ln = ln + 1
-                    Dim newPtRef As Double = 0
+                    Dim lSobra As Double = 0
                     With tmp
                         ' Pads the warehouse to 3 characters: "7" becomes "007" and an empty cell
                         ' becomes "000". Longer codes keep only their last 3 characters.
@@ -795,9 +791,9 @@ Public Class DTMeldenoControl
                             .PrecoUnitario = temp
                         End If
                         ' The price always comes from Total divided by quantity, replacing the
-                        ' value set just above. newPtRef receives the amount the truncated price
+                        ' value set just above. lSobra receives the amount the truncated price
                         ' leaves short of Total.
-                        .PrecoUnitario = CustFile_Prunitario(lTotal, lQnt, newPtRef)
+                        .PrecoUnitario = CustFile_Prunitario(lTotal, lQnt, lSobra)
                         .UseDefaultPrecoUnitario = False
                         .Quantidade = lQnt
                         .TaxaDesconto = 0
@@ -826,7 +822,7 @@ Public Class DTMeldenoControl
 
                     'CRIA UMA LINHA PARA A AGUA
 
-                    If newPtRef > 0 Then
+                    If lSobra > 0 Then
                         ' Quantity 1 at the leftover price lets this line's value equal the
                         ' leftover exactly. Together with the line above, it restores the
                         ' spreadsheet Total.
@@ -852,7 +848,7 @@ Public Class DTMeldenoControl
                             .OrNum = 0
                             .OrSerie = 0
 
-                            .PrecoUnitario = newPtRef
+                            .PrecoUnitario = lSobra
                             .UseDefaultPrecoUnitario = False
                             .Quantidade = 1
                             .TaxaDesconto = 0
@@ -894,58 +890,58 @@ Public Class DTMeldenoControl
     ''' <summary>
     ''' Splits Total into a unit price the line can carry plus a leftover amount for a separate
     ''' line. The unit price is cut to 3 decimals, never rounded up. For example, val 1 and qnt 7
-    ''' give 0.142; the product 0.994 rounds to 0.99, so newpru becomes 0.01 and 0.99 + 0.01 gives
+    ''' give 0.142; the product 0.994 rounds to 0.99, so sobra becomes 0.01 and 0.99 + 0.01 gives
     ''' back 1.
     ''' </summary>
-    Private Function CustFile_Prunitario(ByVal val As Double, ByVal qnt As Double, ByRef newpru As Double) As Double
-        Dim mResT As Double = 0
-        Dim mRes As Decimal = 0
+    Private Function CustFile_Prunitario(ByVal val As Double, ByVal qnt As Double, ByRef sobra As Double) As Double
+        Dim prUnit As Double = 0
+        Dim valorLinha As Decimal = 0
 
         ' qnt is never zero here because CustFile_GetLines only calls this for lines with a
         ' non-zero quantity.
-        mResT = val / qnt
+        prUnit = val / qnt
         ' Truncation keeps the price at or below val / qnt. For example, 100 / 3 gives 33.333, and
         ' 33.333 × 3 rounds to 100.00, so no leftover is needed.
-        mResT = Math.Truncate(mResT * 1000) / 1000
-        mRes = mResT * qnt
+        prUnit = Math.Truncate(prUnit * 1000) / 1000
+        valorLinha = prUnit * qnt
         ' The comparison with val uses the product rounded half away from zero to cents, not the
         ' raw product.
-        mRes = Math.Round(mRes, 2, MidpointRounding.AwayFromZero)
+        valorLinha = Math.Round(valorLinha, 2, MidpointRounding.AwayFromZero)
 
-        If Convert.ToDouble(mRes) = val Then
-            newpru = 0
-        ElseIf Convert.ToDouble(mRes) < val Then
-            newpru = (val - Convert.ToDouble(mRes))
-            newpru = Math.Truncate(newpru * 100) / 100
-        ElseIf Convert.ToDouble(mRes) > val Then
-            mResT = val / qnt
-            mResT = Math.Truncate(mResT * 100) / 100
+        If Convert.ToDouble(valorLinha) = val Then
+            sobra = 0
+        ElseIf Convert.ToDouble(valorLinha) < val Then
+            sobra = (val - Convert.ToDouble(valorLinha))
+            sobra = Math.Truncate(sobra * 100) / 100
+        ElseIf Convert.ToDouble(valorLinha) > val Then
+            prUnit = val / qnt
+            prUnit = Math.Truncate(prUnit * 100) / 100
             ' Unlike the first pass, this product is not rounded to cents before it is compared
             ' with val.
-            mRes = mResT * qnt
-            If Convert.ToDouble(mRes) = val Then
-                newpru = 0
-            ElseIf Convert.ToDouble(mRes) < val Then
-                newpru = (val - Convert.ToDouble(mRes))
-                newpru = Math.Truncate(newpru * 100) / 100
+            valorLinha = prUnit * qnt
+            If Convert.ToDouble(valorLinha) = val Then
+                sobra = 0
+            ElseIf Convert.ToDouble(valorLinha) < val Then
+                sobra = (val - Convert.ToDouble(valorLinha))
+                sobra = Math.Truncate(sobra * 100) / 100
             End If
         End If
 
-        ' Adds whatever the cent truncation of newpru dropped, so that newpru plus mRes reaches
-        ' val. If the 2-decimal product still exceeds val, newpru keeps the value passed in, which
+        ' Adds whatever the cent truncation of sobra dropped, so that sobra plus valorLinha reaches
+        ' val. If the 2-decimal product still exceeds val, sobra keeps the value passed in, which
         ' CustFile_GetLines sets to 0, so no extra line is made.
-        If (newpru + Convert.ToDouble(mRes)) < val Then
+        If (sobra + Convert.ToDouble(valorLinha)) < val Then
             Console.WriteLine("")
-            newpru = newpru + (val - (newpru + Convert.ToDouble(mRes)))
+            sobra = sobra + (val - (sobra + Convert.ToDouble(valorLinha)))
         End If
 
-        If (newpru + Convert.ToDouble(mRes)) < val Then
+        If (sobra + Convert.ToDouble(valorLinha)) < val Then
             Console.WriteLine("")
-            newpru = newpru - ((newpru + Convert.ToDouble(mRes)) - val)
+            sobra = sobra - ((sobra + Convert.ToDouble(valorLinha)) - val)
         End If
 
-        ' Returns the truncated unit price. The leftover goes back only through newpru.
-        Return mResT
+        ' Returns the truncated unit price. The leftover goes back only through sobra.
+        Return prUnit
 
     End Function
     ''' <summary>
@@ -1083,16 +1079,12 @@ Public Class DTMeldenoControl
 #End Region
 #Region "Métodos auxiliares"
     Private Function ApiInicializar() As Result
-        Dim retVal As Result = Nothing
-
         ' The API object is created once, but Inicializar runs on every ConnectionsOpen.
         If IsNothing(mApiXGCO) Then
             mApiXGCO = New BaseXGCOApi
             mApiXGCO.VersaoGestaoEmpresarial = BaseXGCOApi.VersoesGestaoEmpresarial.PRI2020
         End If
-        retVal = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-
-        Return retVal
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
     Private Function ApiFinalizar() As Result
         Dim retVal As New Result

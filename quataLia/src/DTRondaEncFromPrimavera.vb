@@ -504,8 +504,7 @@ Public Class DTRondaEncFromPrimavera
     ''' Always reports success.
     ''' </summary>
     Public Function DocumentoProcessado(id As String) As Result Implements IDataProvider.DocumentoProcessado
-        Dim ris As New Result(Result.EnumResultType.Sucesso, "")
-        Return ris
+        Return New Result(Result.EnumResultType.Sucesso, "")
     End Function
 
     ''' <summary>
@@ -562,7 +561,7 @@ Public Class DTRondaEncFromPrimavera
         Dim tmpHlpDest As DataTable = Nothing
         Dim L1 As DataRow = Nothing
         Dim drDoc As DataRow = Nothing
-        Dim L2 As DataRow = Nothing
+        Dim drXls As DataRow = Nothing
         Dim contramarca As String = String.Empty
         Dim LnsOrig() As DataRow
         Try
@@ -582,8 +581,8 @@ Public Class DTRondaEncFromPrimavera
                 ' CONTRAMARCA is read from the first row of the document only. A DBNull value is
                 ' stored as an empty string.
                 If LnsOrig.Length > 0 Then
-                    L2 = LnsOrig(0)
-                    contramarca = IIf(IsDBNull(L2("CONTRAMARCA")), "", L2("CONTRAMARCA").ToString())
+                    drXls = LnsOrig(0)
+                    contramarca = IIf(IsDBNull(drXls("CONTRAMARCA")), "", drXls("CONTRAMARCA").ToString())
                     GcHlpDb.RondaDocGcCabExtInsert(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano, contramarca)
                 End If
 
@@ -595,8 +594,8 @@ Public Class DTRondaEncFromPrimavera
                     ' every such line gets the first matching row's data. Lines whose NumLinha has
                     ' no matching row get no extension record.
                     If LnsOrig.Length > 0 Then
-                        L2 = LnsOrig(0)
-                        GcHlpDb.RondaDocGcLinExtInsert(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano, isiln.NumeroOriginal, L2)
+                        drXls = LnsOrig(0)
+                        GcHlpDb.RondaDocGcLinExtInsert(velvovoDoc.Header.TipoDocumento, velvovoDoc.Header.NossoNoDocumento, velvovoDoc.Header.Serie, velvovoDoc.Header.Ano, isiln.NumeroOriginal, drXls)
                     End If
                 Next
 
@@ -644,7 +643,6 @@ Public Class DTRondaEncFromPrimavera
     End Function
 
     Public Function ConnectionsOpen() As Result Implements IDataProvider.ConnectionsOpen
-        Dim ris As Result
         ' GcHlpDb settings must be assigned before the Logger is built, because its connection
         ' string is taken from them.
         GcHlpDb.mDbServer = mBDServer
@@ -653,14 +651,12 @@ Public Class DTRondaEncFromPrimavera
         GcHlpDb.mDbPassword = mBDPassword
         GcHlpDb.mModulo = "M6"
         mSysLog = New Logger(GcHlpDb.DbSysBuildConnectionString(), "velvovoRondaImporter " & GcHlpDb.mModulo, "Sistema")
-        ris = ApiInicializar()
-        Return ris
+        Return ApiInicializar()
     End Function
 
     Public Function ConnectionsClose() As Result Implements IDataProvider.ConnectionsClose
         ' Needs a prior ConnectionsOpen; otherwise mApiXGCO is Nothing and Terminar fails.
-        Dim ris As Result = ApiFinalizar()
-        Return ris
+        Return ApiFinalizar()
     End Function
 
     Public Sub SysLog(texto As String, tipo As Logger.LogEntryType) Implements IDataProvider.SysLog
@@ -720,16 +716,15 @@ Public Class DTRondaEncFromPrimavera
         Dim Ris As New Result(Result.EnumResultType.Sucesso, "")
         Dim DocPar As VelvovoDocComKeyPar = Nothing
         Dim fileData As DataTable = Nothing
-        Dim L4 As DataRow = Nothing
+        Dim drXls As DataRow = Nothing
         Dim dsDocs() As DataRow
-        Dim dtData As Date
         Dim CustFile As XclDataReader
         Dim tipoMov As String = String.Empty
         Dim idx As Integer
         Try
             dsDocs = mXlsToImport.Select("Data='" & Data & "' AND TipoDoc='" & TipoDoc & "' AND NumDoc='" & Numdoc & "' ")
             If dsDocs.Length > 0 Then
-                L4 = dsDocs(0)
+                drXls = dsDocs(0)
                 With velvovoDoc.Header
                     .TipoMovimento = "S"
                     .TipoTerceiro = 2
@@ -745,7 +740,7 @@ Public Class DTRondaEncFromPrimavera
                         Ris.Tipo = Result.EnumResultType.Erro
                         Ris.Mensagem = String.Format(errNoEqvParaDoc, velvovoDoc.Header.ExternalId)
                     Else
-                        .Terceiro = L4("Entidade").ToString()
+                        .Terceiro = drXls("Entidade").ToString()
                         .TipoDocumento = DocPar.Destino.TipoDocumento
                         .Serie = DocPar.Destino.Serie
                         .Sector = DocPar.Destino.Sector
@@ -756,8 +751,7 @@ Public Class DTRondaEncFromPrimavera
 
                     ' CDate parses the spreadsheet date with the current culture. The header
                     ' always receives it as dd-MM-yyyy.
-                    dtData = CDate(Data)
-                    .Data = dtData.ToString("dd-MM-yyyy")
+                    .Data = CDate(Data).ToString("dd-MM-yyyy")
                     .Origem = BaseXGCOApi.NextOrigemDocumento.Manual
                     ' The document number comes straight from the file (NumeracaoExterna). A
                     ' non-numeric NumDoc makes CLng throw, and that ends up as the error message.
@@ -804,7 +798,7 @@ Public Class DTRondaEncFromPrimavera
         Dim Ris As New Result(Result.EnumResultType.Sucesso, "")
         Dim Line As VelvovoDocComLine = Nothing
         Dim FileLines As DataTable = Nothing
-        Dim Quantidade As Double = 0
+        Dim valorLido As Double = 0
         Dim dsDocs() As DataRow
         Dim Ref As String = String.Empty
         Dim Barras As String = String.Empty
@@ -821,21 +815,21 @@ Public Class DTRondaEncFromPrimavera
                 With Line
                     .Armazem = dsRow("Armazem").ToString()   'ok
                     .Artigo = dsRow("Artigo").ToString()     'ok
-                    Quantidade = 0
+                    valorLido = 0
                     ' TryParse uses the current culture and leaves 0 on failure. An unreadable
                     ' Quantidade, PrecUnit or NumLinha silently becomes 0 instead of rejecting the
                     ' line.
-                    Double.TryParse(dsRow("Quantidade").ToString(), Quantidade)
-                    .Quantidade = Quantidade
+                    Double.TryParse(dsRow("Quantidade").ToString(), valorLido)
+                    .Quantidade = valorLido
                     Linha = 0
                     Integer.TryParse(dsRow("NumLinha").ToString(), Linha)
                     .NumeroDaLinha = Linha
                     ' NumeroOriginal keeps NumLinha so that post-processing can find the same
                     ' spreadsheet row again for the line extension data.
                     .NumeroOriginal = Linha
-                    Quantidade = 0
-                    Double.TryParse(dsRow("PrecUnit").ToString(), Quantidade)
-                    .PrecoUnitario = Quantidade
+                    valorLido = 0
+                    Double.TryParse(dsRow("PrecUnit").ToString(), valorLido)
+                    .PrecoUnitario = valorLido
                     .UseDefaultPrecoUnitario = False
                     .Desconto = ""
                     .DescontoValor = 0
@@ -985,15 +979,13 @@ Public Class DTRondaEncFromPrimavera
     End Function
 
     Private Function ApiInicializar() As Result
-        Dim Ris As Result = Nothing
         ' The API object is created once and reused. Inicializar still runs on every
         ' ConnectionsOpen with the credentials set at that time.
         If IsNothing(mApiXGCO) Then
             mApiXGCO = New velvovoGcoConnector2022.BaseXGCOApi
             mApiXGCO.VersaoGestaoEmpresarial = velvovoGcoConnector2022.BaseXGCOApi.VersoesGestaoEmpresarial.XgcOne
         End If
-        Ris = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-        Return Ris
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
 
     Private Function ApiFinalizar() As Result
