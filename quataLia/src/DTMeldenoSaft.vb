@@ -1127,9 +1127,8 @@ Public Class DTMeldenoSaft
             Else
                 'Cliente já existente
                 'Reset de informação relativa ao terceiro para informação do cliente que já existe
-                Dim pRowTerceiroExistente As DataRow = pTbClienteBase.Rows(0)
                 ' The existing client's CODIGO replaces the CustomerID that came from the file.
-                docheader.Terceiro = pRowTerceiroExistente.Item("CODIGO").ToString
+                docheader.Terceiro = pTbClienteBase.Rows(0).Item("CODIGO").ToString
             End If
 
         Catch ex As Exception
@@ -1309,8 +1308,7 @@ Public Class DTMeldenoSaft
         Try
             pResult = CustFile_ProcessaXml(xmlProcFile, table)
             If pResult.Tipo = Result.EnumResultType.Ok Then
-                Dim rowsProducts As DataRow() = table.Select("type='product'")
-                For Each rowProduct As DataRow In rowsProducts
+                For Each rowProduct As DataRow In table.Select("type='product'")
                     'Inserir produto...
                     pxResLocal = CustFile_ValidarArtigos(rowProduct.Item("DisplayNumber"), rowProduct.Item("ItemKind"))
                     If pxResLocal.Tipo = Result.EnumResultType.Ok Then
@@ -1343,8 +1341,7 @@ Public Class DTMeldenoSaft
 
                         ' Services belong to this product when their idSource equals the product's
                         ' id attribute.
-                        Dim rowsProductService As DataRow() = table.Select("type='service' AND idSource='" & rowProduct.Item("id") & "'")
-                        For Each rowService As DataRow In rowsProductService
+                        For Each rowService As DataRow In table.Select("type='service' AND idSource='" & rowProduct.Item("id") & "'")
                             'inserir serviço do produto
                             'Inserir produto...
                             ln = ln + 1
@@ -1383,8 +1380,7 @@ Public Class DTMeldenoSaft
                 Next
                 'inserir serviçoes de produto vazios
                 Dim sCodArtVazio As String = String.Empty
-                Dim rowsServiceVazios As DataRow() = table.Select("type='service' AND idSource= ''")
-                For Each rowService As DataRow In rowsServiceVazios
+                For Each rowService As DataRow In table.Select("type='service' AND idSource= ''")
 
 
                     sCodArtVazio = GcHlpDb.NotNull(rowService.Item("DisplayNumber"), "")
@@ -1441,8 +1437,7 @@ Public Class DTMeldenoSaft
                 CustFile_LinhaEmBranco(ln, d)
 
                 'inserir Cancelamento de textos
-                Dim rowsTextCancelation As DataRow() = table.Select("type='TextCancelation' AND idSource= ''")
-                For Each rowTextCancelation As DataRow In rowsTextCancelation
+                For Each rowTextCancelation As DataRow In table.Select("type='TextCancelation' AND idSource= ''")
 
                     sCodArtVazio = ""
 
@@ -1466,8 +1461,7 @@ Public Class DTMeldenoSaft
                 Next
 
                 'inserir descontos 
-                Dim rowsDiscounts As DataRow() = table.Select("type='discount'")
-                For Each rowDiscount As DataRow In rowsDiscounts
+                For Each rowDiscount As DataRow In table.Select("type='discount'")
                     'Inserir desconto...
                     ln = ln + 1
 
@@ -1782,7 +1776,7 @@ Public Class DTMeldenoSaft
         Dim pTextoLinha As String = String.Empty
         Dim pTextoExtra As String = String.Empty
 
-        Dim pPrecoUnitario As Double = 0
+        Dim pQuantidade As Double = 0
         'dim as decimal due to double loosing 0.01 cent
         Dim pValorPrecoPositivo As Decimal = 0
         Dim pTaxaIva As Double = 0
@@ -1809,7 +1803,7 @@ Public Class DTMeldenoSaft
                             pTextoLinha = String.Empty
                             pTextoExtra = String.Empty
 
-                            pPrecoUnitario = 0
+                            pQuantidade = 0
                             pValorPrecoPositivo = 0
                             pTaxaIva = 0
 
@@ -1827,7 +1821,7 @@ Public Class DTMeldenoSaft
                                         pTextoLinha = child0.InnerText
                                     Case "Quantity"
                                         'valor unitário em que se decide se é positivo ou negativo
-                                        Double.TryParse(child0.InnerText.Replace(".", ","), pPrecoUnitario)
+                                        Double.TryParse(child0.InnerText.Replace(".", ","), pQuantidade)
                                     Case "UnitOfMeasure"
 
                                     Case "UnitPrice"
@@ -2094,7 +2088,7 @@ Public Class DTMeldenoSaft
             Dim node As XmlNode
             Dim child1 As XmlNode
             Dim child2 As XmlNode
-            Dim TaxaIva As XmlAttribute
+            Dim attr As XmlAttribute
             Dim child As XmlNode
             Dim seq As Integer = 0
             'Cria estrutura de processamento carregada com detał
@@ -2129,10 +2123,10 @@ Public Class DTMeldenoSaft
                     '//Invoice/BasketItems/BasketItem/BasketItemData
                     If child.Name = "ItemData" Then
                         'id, idSource and type
-                        For Each TaxaIva In child.Attributes
+                        For Each attr In child.Attributes
                             ' Reads the id, idSource and type attributes. An item without ItemData
                             ' keeps a DBNull type and is never selected by CustFile_GetLines.
-                            Select Case TaxaIva.Name
+                            Select Case attr.Name
                                 Case "idSource"
                                     row.Item("idSource") = child.Attributes("idSource").Value
                                 Case "id"
@@ -2255,8 +2249,7 @@ Public Class DTMeldenoSaft
             'transformar com cdate para outra máscara
             node = xmlProcFile.SelectSingleNode("//Invoice/DateInvoice/Date")
             If Not IsNothing(node) Then
-                Dim dDate As Date = CDate(node.InnerText)
-                dh.Data = Format(dDate, "dd-MM-yyyy")
+                dh.Data = Format(CDate(node.InnerText), "dd-MM-yyyy")
                 dh.DataCarga = dh.Data
                 dh.DataDescarga = dh.Data
             End If
