@@ -538,7 +538,7 @@ Public Class DTQuavivoVendas
                 End With
                 ' Definição dos defualts das linhas
                 For Each lin In velvovoDoc.Lines
-                    lin.TipoDeLinha = 1
+                    lin.TipoDeLinha = EnumHlpVelvovoGco.TipoLinha.Artigo
                     lin.UseDefaultDesconto = True
                     lin.UseDefaultDescricao = True
                     ' The unit price is not taken from defaults, so the price set while reading
@@ -739,17 +739,17 @@ Public Class DTQuavivoVendas
 
     Public Function CustFile_LoadToVelvovoDoc(sFileName As String, resdoc As VelvovoDocComercial) As Result
         Dim res As Result = New Result
-        Dim vMyCfg() As String = {}
+        Dim vLinhas() As String = {}
         Dim fields() As String = {}
 
         Try
             ' The file is read under its _PROC name, so DocumentoEmProcessamento must already have
             ' renamed it.
-            Dim oMyCfg As StreamReader = New StreamReader(sFileName & "_PROC")
-            Dim sLinhas As String = oMyCfg.ReadToEnd
-            oMyCfg.Close()
-            oMyCfg.Dispose()
-            vMyCfg = sLinhas.Split(Chr(10))
+            Dim oReader As StreamReader = New StreamReader(sFileName & "_PROC")
+            Dim sLinhas As String = oReader.ReadToEnd
+            oReader.Close()
+            oReader.Dispose()
+            vLinhas = sLinhas.Split(Chr(10))
         Catch ex As Exception
             res.Tipo = EnumResultType.Falha
             res.Mensagem = "Erro na leitura do ficheiro " & sFileName & vbNewLine & ex.Message
@@ -763,7 +763,7 @@ Public Class DTQuavivoVendas
                 ' The first "A" record holds the customer: field 9 is the code and field 14 the
                 ' tax number. An empty result makes linhas(0) throw, which the catch reports as a
                 ' header error.
-                linhas = CustFile_GetLinesTipo(vMyCfg, "A", 1)
+                linhas = CustFile_GetLinesTipo(vLinhas, "A", 1)
                 cliField = linhas(0).Split("^")
                 res = CustFile_ClienteExists(cliField(9), cliField(14))
                 ' An unknown customer leads to a creation attempt. A code/tax-number pair that
@@ -780,23 +780,22 @@ Public Class DTQuavivoVendas
                 Dim orilines() As String = {}
                 Dim linfields() As String = {}
                 If res.Tipo = EnumResultType.Sucesso Then
-                    orilines = CustFile_GetLinesTipo(vMyCfg, "T", 1)
+                    orilines = CustFile_GetLinesTipo(vLinhas, "T", 1)
                     If orilines.Length > 0 Then
                         finalfields = orilines(0).Split("^")
                     Else
                         ' Não existe cabeçalho de equivalência.
                     End If
-                    linfields = CustFile_GetLinesTipo(vMyCfg, "L", 1)
-                    linfields = CustFile_GetLinesTipo(vMyCfg, "F", 1)
-                    linfields = CustFile_GetLinesTipo(vMyCfg, "E", 1)
+                    linfields = CustFile_GetLinesTipo(vLinhas, "L", 1)
+                    linfields = CustFile_GetLinesTipo(vLinhas, "F", 1)
+                    linfields = CustFile_GetLinesTipo(vLinhas, "E", 1)
                 End If
 
                 ' Informação sobre documento de equivalencia do documento original.
 
-                Dim sTipoDoc As String = "S"
                 ' Field 1 of the "T" record is the origin document type. It is matched against the
                 ' equivalences whose DirecaoMovimento is "S", and the first match wins.
-                Dim docEqp As VelvovoDocComKeyPar = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = finalfields(1) AndAlso x.Origem.DirecaoMovimento = sTipoDoc)
+                Dim docEqp As VelvovoDocComKeyPar = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = finalfields(1) AndAlso x.Origem.DirecaoMovimento = "S")
                 If IsNothing(docEqp) Then
                     ' Só gera Documento se tivermos definido o Docid e o Tipodoc nas equivalências
                     res.Tipo = EnumResultType.Falha
@@ -909,52 +908,52 @@ Public Class DTQuavivoVendas
         ' ++++++++++++++++++++++++++++++
         If res.Tipo = EnumResultType.Sucesso Then
             Try
-                Dim LanlaniaFields() As String = {}
+                Dim artField() As String = {}
                 Dim linhas() As String = {}
                 ' Up to 9999 "P" records are read. Field 4 is the code, 5 the description, 11 the
                 ' unit, 13 the price, 14 the discount and 16 the quantity.
-                linhas = CustFile_GetLinesTipo(vMyCfg, "P", 9999)
+                linhas = CustFile_GetLinesTipo(vLinhas, "P", 9999)
 
                 For Each l In linhas
-                    LanlaniaFields = l.Split("^")
+                    artField = l.Split("^")
                     'ajustar codigo
 
-                    Dim coditoAr As String = LanlaniaFields(4)
+                    Dim codigoArtigo As String = artField(4)
 
                     ' The code is cut to 15 characters, the same cut CustFile_CriarArtigo applies.
                     ' Without it the existence check and the created record would use different
                     ' codes.
-                    If coditoAr.Length > 15 Then coditoAr = coditoAr.Substring(0, 15)
-                    res = CustFile_ArtigoExists(coditoAr)
+                    If codigoArtigo.Length > 15 Then codigoArtigo = codigoArtigo.Substring(0, 15)
+                    res = CustFile_ArtigoExists(codigoArtigo)
                     ' Falha also covers a failed query, so a database error here leads to a
                     ' creation attempt as well.
                     If res.Tipo = EnumResultType.Falha Then
                         ' Artigo deve ser criado
-                        res = CustFile_CriarArtigo(LanlaniaFields)
+                        res = CustFile_CriarArtigo(artField)
                     End If
 
                     If res.Tipo = EnumResultType.Sucesso Then
                         ' Cria linha de artigos
                         Dim oLinha As velvovoGcoConnector2022.VelvovoDocComLine = New velvovoGcoConnector2022.VelvovoDocComLine
                         oLinha.Armazem = mExtraParam03
-                        oLinha.Artigo = coditoAr
+                        oLinha.Artigo = codigoArtigo
                         ' The roll field keeps the full uncut field 4, while Artigo holds the cut
                         ' code.
-                        oLinha.CaltaVoRolo = LanlaniaFields(4)
-                        oLinha.Descricao = LanlaniaFields(5)
+                        oLinha.CaltaVoRolo = artField(4)
+                        oLinha.Descricao = artField(5)
                         oLinha.Estado = 0
                         oLinha.Factor = 1
                         ' TryParse uses the current culture and leaves 0 when the text does not
                         ' parse.
-                        Double.TryParse(LanlaniaFields(13), oLinha.PrecoUnitario)
-                        Double.TryParse(LanlaniaFields(16), oLinha.Quantidade)
+                        Double.TryParse(artField(13), oLinha.PrecoUnitario)
+                        Double.TryParse(artField(16), oLinha.Quantidade)
                         ' QuantidadeOriginal is the figure consumed from the order and moved out
                         ' of the location in DocumentoPosProcessar.
                         oLinha.QuantidadeOriginal = oLinha.Quantidade
-                        Double.TryParse(LanlaniaFields(14), oLinha.TaxaDesconto)
+                        Double.TryParse(artField(14), oLinha.TaxaDesconto)
                         oLinha.TaxaIva = 0
-                        oLinha.TipoDeLinha = 1
-                        oLinha.Unidade = LanlaniaFields(11)
+                        oLinha.TipoDeLinha = EnumHlpVelvovoGco.TipoLinha.Artigo
+                        oLinha.Unidade = artField(11)
 
                         oLinha.UseDefaultDesconto = False
                         oLinha.UseDefaultDescricao = False
@@ -1363,16 +1362,12 @@ Public Class DTQuavivoVendas
 #Region "API's"
 
     Private Function ApiInicializar() As Result
-        Dim res As Result = Nothing
-
         If IsNothing(mApiXGCO) Then mApiXGCO = New BaseXGCOApi
 
         ' The version is set before Inicializar, on the reused instance.
         mApiXGCO.VersaoGestaoEmpresarial = BaseXGCOApi.VersoesGestaoEmpresarial.ERPGO
 
-        res = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-
-        Return res
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
 
     Private Function ApiFinalizar() As Result
