@@ -654,8 +654,8 @@ Public Class DTSolmeZoCompras
     ''' <remarks></remarks>
     Public Sub DocumentoPosProcessar(velvovoDoc As VelvovoDocComercial) Implements IDataProvider.DocumentoPosProcessar
         Dim res As New Result
-        Dim drOrig As DataTable = Nothing
-        Dim drOrigCpLivr As DataTable = Nothing
+        Dim dtOrig As DataTable = Nothing
+        Dim dtOrigCpLivr As DataTable = Nothing
         Dim r4 As DataRow = Nothing
 
         Try
@@ -1009,17 +1009,17 @@ Public Class DTSolmeZoCompras
             dtlocais = GcHlpDb.CaltavoLocalizacoesGet("", "")
             For Each lin As VelvovoDocComLine In docimp.Lines
                 'Validar Local
-                Dim drra As DataRow() = dtlocais.Select("LOCAL='" + lin.CaltaVoLocal + "' ")
+                Dim drs As DataRow() = dtlocais.Select("LOCAL='" + lin.CaltaVoLocal + "' ")
                 ' Every failing check appends its own message, so all problems in the file are
                 ' reported together.
-                If drra.Count = 0 Then
+                If drs.Count = 0 Then
                     res.Tipo = Result.EnumResultType.error
                     res.Mensagem = res.Mensagem & IIf(res.Mensagem.Length = 0, String.Format(errLocalNaoExiste, lin.CaltaVoLocal, lin.LinhaDeContagem), vbCrLf & String.Format(errLocalNaoExiste, lin.CaltaVoLocal, lin.LinhaDeContagem))
                 End If
                 'Validar Local Destino
                 If IsNothing(lin.CaltaVoLocalDest) = False Then
-                    drra = dtlocais.Select("LOCAL='" + lin.CaltaVoLocalDest + "' ")
-                    If drra.Count = 0 Then
+                    drs = dtlocais.Select("LOCAL='" + lin.CaltaVoLocalDest + "' ")
+                    If drs.Count = 0 Then
                         res.Tipo = Result.EnumResultType.error
                         res.Mensagem = res.Mensagem & IIf(res.Mensagem.Length = 0, String.Format(errLocalDestinoNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem), vbCrLf & String.Format(errLocalDestinoNaoExiste, lin.CaltaVoLocalDest, lin.LinhaDeContagem))
                     End If
@@ -1031,15 +1031,15 @@ Public Class DTSolmeZoCompras
                     res.Mensagem = res.Mensagem & IIf(res.Mensagem.Length = 0, String.Format(errNaoComposto, lin.Artigo, lin.LinhaDeContagem), vbCrLf & String.Format(errNaoComposto, lin.Artigo, lin.LinhaDeContagem))
                 End If
                 'Validar se artigo está nas linhas do documento original
-                drra = mDocOriginalLines.Select("ARTIGO='" + lin.Artigo + "'")
+                drs = mDocOriginalLines.Select("ARTIGO='" + lin.Artigo + "'")
 
-                If drra.Count = 0 Then
+                If drs.Count = 0 Then
                     res.Tipo = Result.EnumResultType.error
                     res.Mensagem = res.Mensagem & IIf(res.Mensagem.Length = 0, String.Format(errNoArtigo, lin.Artigo, lin.LinhaDeContagem), vbCrLf & String.Format(errNoArtigo, lin.Artigo, lin.LinhaDeContagem))
                 Else
                     'Obter armazem e Preço do documento original
-                    lin.Armazem = drra(0).Item("ARMAZEM")
-                    lin.PrecoUnitario = drra(0).Item("PRUNIT")
+                    lin.Armazem = drs(0).Item("ARMAZEM")
+                    lin.PrecoUnitario = drs(0).Item("PRUNIT")
                     'Validar Stock do Armazem
                     If Not GcHlpDb.ArtigoTemExistenciaSuficiente(lin.Artigo, lin.Quantidade, lin.Armazem) Then
                         res.Tipo = Result.EnumResultType.error
@@ -1121,8 +1121,7 @@ Public Class DTSolmeZoCompras
     ''' <remarks></remarks>
     Private Function DocToImportFindById(id As String) As DataRow
         Dim retVal As DataRow = Nothing
-        Dim strFilter As String = "Id ='" + id + "'"
-        Dim drs() As DataRow = mDocToImport.Select(strFilter)
+        Dim drs() As DataRow = mDocToImport.Select("Id ='" + id + "'")
         Dim upper As Integer = drs.GetUpperBound(0)
         Dim i As Integer = 0
 
@@ -1145,15 +1144,13 @@ Public Class DTSolmeZoCompras
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function ApiInicializar() As Result
-        Dim res As Result = Nothing
         ' The API object is created once and reused across reconnections, but Inicializar runs on
         ' every call.
         If IsNothing(mApiXGCO) Then
             mApiXGCO = New BaseXGCOApi
             mApiXGCO.VersaoGestaoEmpresarial = BaseXGCOApi.VersoesGestaoEmpresarial.PrimaveraBSS900
         End If
-        res = mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
-        Return res
+        Return mApiXGCO.Inicializar(mXGCOPercWin, mXGCOPercLog, mXGCOEmpresa, mXGCOLogin, mXGCOPassword, mXGCOLoginAlt, mXGCOPasswordAlt)
     End Function
 
     Private Function ApiFinalizar() As Result
