@@ -72,7 +72,7 @@ Public Class DocumentoComercial
                 Dim total As Double = doc.Lines.Sum(Function(l) l.Quantidade * l.PrecoUnitario * (1 - l.TaxaDesconto / 100) * (1 + l.TaxaIva / 100))
                 Dim diferenca As Double = Math.Round(h.SaftDocTotGrossTotal - total, 2)
                 If diferenca <> 0 Then
-                    Dim ajuste As New VelvovoDocComLine With {.Artigo = CodArtAjustes, .Quantidade = 1, .PrecoUnitario = diferenca, .TipoDeLinha = 1,
+                    Dim ajuste As New VelvovoDocComLine With {.Artigo = CodArtAjustes, .Quantidade = 1, .PrecoUnitario = diferenca, .TipoDeLinha = EnumHlpVelvovoGco.TipoLinha.Artigo,
                         .Armazem = If(doc.Lines.Count > 0, doc.Lines(0).Armazem, ""), .UseDefaultDescricao = True, .UseDefaultUnidade = True}
                     Dim erro As String = LinhaDefaults(ds, ajuste, Nothing, 0)
                     If erro <> "" Then Return Falha(erro)
