@@ -236,16 +236,16 @@ Public Class DTTellelio
         Dim Lres As New Result(Result.EnumResultType.Ok, "")
         Try
             Dim Orig As VelvovoDocComKey = velvovoDoc.DocsOriginais(0)
-            Dim DocSector As VelvovoDocComKeyPar = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = Orig.TipoDocumento.ToUpper AndAlso x.Origem.Serie = Orig.Serie AndAlso x.Origem.Sector = Orig.Sector AndAlso x.Origem.DirecaoMovimento = Orig.DirecaoMovimento)
-            If IsNothing(DocSector) Then
+            Dim lPar As VelvovoDocComKeyPar = mDocsEquival.Find(Function(x) x.Origem.TipoDocumento = Orig.TipoDocumento.ToUpper AndAlso x.Origem.Serie = Orig.Serie AndAlso x.Origem.Sector = Orig.Sector AndAlso x.Origem.DirecaoMovimento = Orig.DirecaoMovimento)
+            If IsNothing(lPar) Then
                 Lres.Tipo = Result.EnumResultType.Error
                 Lres.Mensagem = String.Format(errNoEqvParaDoc, velvovoDoc.Header.ExternalId)
             Else
                 With velvovoDoc.Header
-                    .TipoDocumento = DocSector.Destino.TipoDocumento
-                    .Serie = DocSector.Destino.Serie
-                    .Sector = DocSector.Destino.Sector
-                    .Finaliza = DocSector.Destino.Finaliza
+                    .TipoDocumento = lPar.Destino.TipoDocumento
+                    .Serie = lPar.Destino.Serie
+                    .Sector = lPar.Destino.Sector
+                    .Finaliza = lPar.Destino.Finaliza
                     .Origem = BaseXGCOApi.NextOrigemDocumento.Importacao
                     .NossoNoDocumento = 0
                 End With
